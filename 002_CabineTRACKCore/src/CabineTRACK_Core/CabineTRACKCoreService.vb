@@ -1,0 +1,240 @@
+Imports System.ServiceModel
+Imports System.ServiceProcess
+
+Imports RenleTro
+Imports RenleTro.CabineTRACK.Omega
+Imports CabineTRACKCoreLibrary
+
+Namespace CabineTRACK_Core
+''' <summary>
+''' This class is repsonsible for any functions exposed by the CabineTRACK Core Service
+''' </summary>
+''' <remarks></remarks>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)>
+Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
+
+#Region "Fields"
+
+    ''' <summary>
+    ''' One service instance serves every client, so this list holds the subscribers of all
+    ''' sessions. Nothing stops the same channel from being added more than once.
+    ''' </summary>
+    Private ReadOnly m_CallbackClients As IList(Of ICabineTRACKCoreServiceCallback) = New List(Of ICabineTRACKCoreServiceCallback)()
+
+    ''' <summary>
+    ''' The ScanManager object
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private ReadOnly _ScanMgr As SystemManager
+
+#End Region
+
+#Region "Constructor/Deconstructor"
+
+    Shared works As List(Of ICabineTRACKCoreServiceCallback) = New List(Of ICabineTRACKCoreServiceCallback)
+    ''' <summary>
+    ''' ScanMgr must not be Nothing because its events are hooked up at once, even though the other
+    ''' methods check _ScanMgr for Nothing.
+    ''' </summary>
+    Public Sub New(ScanMgr As SystemManager)
+
+        _ScanMgr = ScanMgr
+
+        'Add Event handlers to allow us to call back to registered clients when changes happen in the core
+        AddHandler _ScanMgr.StationManager.StationAdded, AddressOf OnStationAdded
+        AddHandler _ScanMgr.StationManager.StationConfigurationUpdated, AddressOf OnStationConfigurationUpdated
+        AddHandler _ScanMgr.StationManager.StationStatusUpdated, AddressOf OnStationStatusUpdated
+        AddHandler _ScanMgr.StationManager.StationConnectionStatusChanged, AddressOf OnStationConnectionStatusChanged
+        AddHandler _ScanMgr.StationManager.StationStatusChanged, AddressOf OnStationStatusChanged
+        AddHandler _ScanMgr.DatabaseConnectionStateChanged, AddressOf OnDatabaseConnectionStateChanged
+
+    End Sub
+
+#End Region
+
+#Region "Public Service methods"
+
+    Public Function GetVersion() As String Implements ICabineTRACKCoreService.GetVersion
+        Return System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Emergency through Debug inclusive counts as in range. Any other value is only logged as a
+    ''' warning.
+    ''' </summary>
+    Public Sub SetLogLevel(Level As Integer) Implements ICabineTRACKCoreService.SetLogLevel
+        ' can only be called from within CabineTRACK
+        If Level >= Logger.LogLevel.Emergency AndAlso Level <= Logger.LogLevel.Debug Then
+
+            Logger.Instance.Log(Logger.LogLevel.Info, "Core Service is changing logging level to " & Level)
+
+        Else
+
+            Logger.Instance.Log(Logger.LogLevel.Warning, "Core Service received request to set a custom log level on an unexpected Log Level integer vaule of " & Level)
+
+        End If
+    End Sub
+
+    Public Sub RegisterForStationStatus() Implements ICabineTRACKCoreService.RegisterForStationStatus
+
+        ' OperationContext.Current is only set during a service call, so this works only when a
+        ' client calls it over the duplex contract.
+        Dim clientChannel = OperationContext.Current.GetCallbackChannel(Of ICabineTRACKCoreServiceCallback)()
+
+        If clientChannel IsNot Nothing Then
+            ' A client that registers twice gets every notification twice.
+            m_CallbackClients.Add(clientChannel)
+        End If
+
+    End Sub
+
+    Public Function GetAllStations() As List(Of StationInfo) Implements ICabineTRACKCoreService.GetAllStations
+        ' Callers receive Nothing, not an empty list, when there is no SystemManager.
+        Dim Retval As List(Of StationInfo) = Nothing
+
+        If _ScanMgr IsNot Nothing Then
+
+            Retval = _ScanMgr.GetAllStations()
+
+        End If
+
+        Return Retval
+    End Function
+
+    ''' <summary>
+    ''' Returns False only when there is no SystemManager to refresh.
+    ''' </summary>
+    Public Function UpdateStationList() As Boolean Implements ICabineTRACKCoreService.UpdateStationList
+        Dim Retval As Boolean = False
+
+        If _ScanMgr IsNot Nothing Then
+            _ScanMgr.UpdateStationList()
+            Retval = True
+        End If
+
+        Return Retval
+    End Function
+
+    Public Function GetDatabaseStatus() As List(Of DatabaseStatus) Implements ICabineTRACKCoreService.GetDatabaseStatus
+        If _ScanMgr IsNot Nothing Then
+            Return _ScanMgr.GetDatabaseStatus()
+        End If
+        Return Nothing
+    End Function
+
+#End Region
+
+#Region "Private Methods called by callbacks"
+
+    ''' <summary>
+    ''' cbType must be 0 to 4, matching the handlers below. Any other value reaches no client and
+    ''' raises no error.
+    ''' </summary>
+    Private Sub NotifyClientsOfStationChange(ByVal cbType As Integer, ByVal stationInfo As StationInfo)
+
+        ' Loop through the list of registered clients
+        For Each clnt As ICabineTRACKCoreServiceCallback In m_CallbackClients
+            ' Each client gets its own Try so that one failure does not stop the rest. Only
+            ' CommunicationException is caught, so other exceptions, such as TimeoutException,
+            ' reach the event raiser and skip the remaining clients.
+            Try
+                ' Based on the type of callback, handle forwarding the call on
+                Select Case cbType
+                    Case 0
+                        clnt.OnStationAdded(stationInfo)
+                    Case 1
+                        clnt.OnStationConfigurationUpdated(stationInfo)
+                    Case 2
+                        clnt.OnStationStatusUpdated(stationInfo)
+                    Case 3
+                        clnt.OnStationConnectionStatusChanged(stationInfo)
+                    Case 4
+                        clnt.OnStationStatusChanged(stationInfo)
+                End Select
+            Catch ce As CommunicationException
+                works.Remove(clnt)
+                Logger.Instance.Log(Logger.LogLevel.Warning, String.Format("Found a stale service callback notifier - {0}/{1}", ce.Message, ce.StackTrace))
+            End Try
+
+        Next
+
+        ' Clean up the list
+        If works.Count > 0 Then
+            ' Removal waits until after the loop because changing m_CallbackClients during its For
+            ' Each would throw InvalidOperationException.
+            For Each stillWorks In works
+                Try
+                    Dim isPresent As Boolean = m_CallbackClients.Remove(stillWorks)
+                Catch exc As Exception
+                End Try
+            Next
+
+            ' works is Shared, so it is cleared after each pass.
+            works.Clear()
+        End If
+
+    End Sub
+
+    Private Sub NotifyClientsOfDatabaseChange(ByVal dbConnStatus As DatabaseStatus)
+
+        ' Loop through the list of registered clients
+        For Each clnt As ICabineTRACKCoreServiceCallback In m_CallbackClients
+            Try
+                clnt.OnDatabaseConnectionStateChanged(dbConnStatus)
+            Catch ce As CommunicationException
+                works.Remove(clnt)
+                Logger.Instance.Log(Logger.LogLevel.Warning, String.Format("Found a stale service callback notifier - {0}/{1}", ce.Message, ce.StackTrace))
+            End Try
+
+        Next
+
+        ' Clean up the list
+        If works.Count > 0 Then
+            For Each stillWorks In works
+                Try
+                    Dim isPresent As Boolean = m_CallbackClients.Remove(stillWorks)
+                Catch exc As Exception
+                End Try
+            Next
+
+            works.Clear()
+        End If
+
+    End Sub
+
+#End Region
+
+#Region "Event Callback Handlers"
+
+    ''' <summary>
+    ''' The codes 0 to 4 passed by these handlers must match the Select Case in
+    ''' NotifyClientsOfStationChange.
+    ''' </summary>
+    Private Sub OnStationAdded(ByVal stationInfo As StationInfo)
+        NotifyClientsOfStationChange(0, stationInfo)
+    End Sub
+
+    Private Sub OnStationConfigurationUpdated(ByVal stationInfo As StationInfo)
+        NotifyClientsOfStationChange(1, stationInfo)
+    End Sub
+
+    Private Sub OnStationStatusUpdated(ByVal stationInfo As StationInfo)
+        NotifyClientsOfStationChange(2, stationInfo)
+    End Sub
+
+    Private Sub OnStationConnectionStatusChanged(ByVal stationInfo As StationInfo)
+        NotifyClientsOfStationChange(3, stationInfo)
+    End Sub
+
+    Private Sub OnStationStatusChanged(ByVal stationInfo As StationInfo)
+        NotifyClientsOfStationChange(4, stationInfo)
+    End Sub
+
+    Private Sub OnDatabaseConnectionStateChanged(ByVal dbConnStatus As DatabaseStatus)
+        NotifyClientsOfDatabaseChange(dbConnStatus)
+    End Sub
+
+#End Region
+
+End Class
+End Namespace
