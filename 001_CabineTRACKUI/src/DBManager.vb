@@ -33,8 +33,8 @@ Public Class DBManager
     ''' <returns>Reference to singleton instance</returns>
     Public Shared Function GetInstance() As DBManager
         ' The shared instance is built when the class is first used, so its connection string
-        ' reflects the settings at that moment. Later changes to My.Settings are not seen by this
-        ' instance.
+        ' reflects the settings at that moment. Later changes to My.Settings are seen once
+        ' ConnectToDatabase has run.
         Return m_DBManager
     End Function
 
@@ -48,6 +48,9 @@ Public Class DBManager
         DbConnectionStringBuilder.DataSource = My.Settings.DbServerAddress
         DbConnectionStringBuilder.InitialCatalog = My.Settings.ApplicationDb
         DbConnectionStringBuilder.IntegratedSecurity = False
+        ' Mono's WCF client leaves an ambient transaction on the thread that created it, which
+        ' SqlClient would otherwise try to enlist the connection in.
+        DbConnectionStringBuilder.Enlist = False
         DbConnectionStringBuilder.UserID = My.Settings.DbLoginName
         DbConnectionStringBuilder.Password = My.Settings.DbLoginPassword
         ' In Visual Basic a Nothing string equals "", so a missing login name also takes the
@@ -64,6 +67,24 @@ Public Class DBManager
 
         Return DbConnectionStringBuilder.ToString
     End Function 'GetDbConnectionString
+
+    ''' <summary>
+    ''' Reads the connection settings again (Options may have changed them) and tries a connection
+    ''' </summary>
+    ''' <returns>True when the database could be opened</returns>
+    <MethodImpl(MethodImplOptions.Synchronized)> _
+    Public Function ConnectToDatabase() As Boolean
+        m_DbConnectionString = GetDbConnectionString()
+        Try
+            Using DbConnection As SqlClient.SqlConnection = GetDbConnection(m_DbConnectionString)
+                OpenDbConnection(DbConnection)
+            End Using
+            Return True
+        Catch ex As Exception
+            Logger.Write(Logger.LogLevel.Error, My.Resources.Str_DBGeneralError, ex)
+            Return False
+        End Try
+    End Function
 
 #Region "Stations"
 

@@ -218,7 +218,7 @@ Partial Class frmEditStations
         'MoveUpButton
         '
         Me.MoveUpButton.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.MoveUpButton.Location = New System.Drawing.Point(379, 13)
+        Me.MoveUpButton.Location = New System.Drawing.Point(293, 172)
         Me.MoveUpButton.Name = "btnMoveUp"
         Me.MoveUpButton.Size = New System.Drawing.Size(80, 28)
         Me.MoveUpButton.TabIndex = 11

@@ -36,7 +36,7 @@ Public Class frmEditStations
         End Get
     End Property
 
-    Public ReadOnly Property AnyChange() As Boolean
+    Public ReadOnly Property IsDirty() As Boolean
         Get
             Return mStnConfigChanged Or mStnViewOrderChanged
         End Get
@@ -113,6 +113,13 @@ Public Class frmEditStations
                     e.SuppressKeyPress = True
                 End If
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' Tab is a dialog key: the list asks for it as input, or it would move the focus instead.
+    ''' </summary>
+    Private Sub StationsListView_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.PreviewKeyDownEventArgs) Handles StationsListView.PreviewKeyDown
+        If e.KeyCode = Keys.Tab AndAlso Not e.Control Then e.IsInputKey = True
     End Sub
 
 #End Region
@@ -274,7 +281,7 @@ Public Class frmEditStations
         ' The dialog gets the current list of all stations along with the station being edited.
         Using dialog As New frmEditStation(stn, modStation.GetStations(Me.mDBManager))
             If dialog.ShowDialog = Windows.Forms.DialogResult.OK Then
-                stn = dialog.Station
+                stn = dialog.StnMaster
                 If modStation.UpdateStation(Me.mDBManager, stn) Then
                     itm.SubItems(0).Text = stn.Name
                     ' Resets colour and font to the list defaults once the update has succeeded.
@@ -305,7 +312,7 @@ Public Class frmEditStations
 
             If dialog.DialogResult = Windows.Forms.DialogResult.OK Then
 
-                Dim stn As StationMaster = dialog.Station
+                Dim stn As StationMaster = dialog.StnMaster
 
                 If modStation.AddStation(Me.mDBManager, stn) Then
                     Dim station As ListViewItem = CreateStationItem(stn)

@@ -176,7 +176,7 @@ Partial Class frmMain
         Me.SqlDatabaseStatus.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.SqlDatabaseStatus.Margin = New System.Windows.Forms.Padding(0)
         Me.SqlDatabaseStatus.Name = "tsslSqlDatabaseStatus"
-        Me.SqlDatabaseStatus.Size = New System.Drawing.Size(0, 17)
+        Me.SqlDatabaseStatus.Size = New System.Drawing.Size(140, 22)
         '
         'OdbcDatabaseStatus
         '

@@ -13,7 +13,7 @@ Public Class frmMain
     ''' Must equal the name the service monitor reports back, because the StatusChanged handler
     ''' picks its branch by comparing against this value.
     ''' </summary>
-    Const CABINETRACK_CORE_SERVICE_NAME_CONST As String = "CabineTRACK Core"
+    Const CABINETRACK_CORE_SERVICE_NAME_CONST As String = "CabineTRACK_Core"
 
     Dim m_CabineTRACKCoreServiceMonitor As NorthernApex.Utility.ServiceMonitor
     Dim m_CabineTRACKClientServiceMonitor As NorthernApex.Utility.ServiceMonitor
@@ -34,6 +34,16 @@ Public Class frmMain
         InitializeComponent()
 
         Me.KeepWindowOnTop = My.Settings.KeepWindowOnTop
+
+    End Sub
+
+    Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+
+        RestoreWindowState()
+        Me.MinimizeToSysTrayCheck.Checked = m_MinimizeToSysTray
+        m_MinToSysTrayMgr = New MinToSysTrayMgr(Me)
+        m_MinToSysTrayMgr.m_MinimizeToSysTray = m_MinimizeToSysTray
+        LoadServiceMonitor()
 
     End Sub
 
@@ -175,6 +185,9 @@ Public Class frmMain
 
     Private Sub ForceDatabaseUpdateToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ForceDatabaseUpdateMenuItem.Click
 
+        ' Asks the Core to reload its station list from the database.
+        If m_CabineTRACKCoreClient IsNot Nothing Then m_CabineTRACKCoreClient.UpdateStationList()
+
     End Sub
 
 
@@ -276,7 +289,7 @@ Public Class frmMain
         Me.ToolTip.ToolTipIcon = ToolTipIcon.Warning
         Me.ToolTip.ToolTipTitle = ""
 
-        m_DBManager = New DBManager()
+        m_DBManager = modGlobal.CareTRACKDbConnection
 
         StatusBarTextSetOpenClosed(Me.SqlDatabaseStatus, COMMON_TEXT.SQL, False)
         StatusBarTextSetOpenClosed(Me.OdbcDatabaseStatus, COMMON_TEXT.ODBC, False)
@@ -636,10 +649,10 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' StationOrder is a comma-separated list of IP addresses, and empty entries are dropped.
+    ''' StationOrder is a comma-separated list of station names, and empty entries are dropped.
     ''' Listed stations move to the top in list order, while unlisted rows keep their relative order
-    ''' below them. For example, rows A(.1), B(.2), C(.3) with order ".3,.1" become C, A, B. An
-    ''' address with no row is skipped and does not use up an insert position.
+    ''' below them. For example, rows A, B, C with order "C,A" become C, A, B. A name with no row
+    ''' is skipped and does not use up an insert position.
     ''' </summary>
     Private Sub OrderStationRows()
 
@@ -657,7 +670,7 @@ Public Class frmMain
 
         For nCtr = 0 To lstStationOrder.Count - 1
             strStation = lstStationOrder(nCtr)
-            drRow = GetStationRowByIPAddress(strStation)
+            drRow = GetStationRow(strStation)
             If drRow IsNot Nothing Then
                 StationStatusGrid.Rows.Remove(drRow)
                 StationStatusGrid.Rows.Insert(nInsertIndex, drRow)

@@ -1,0 +1,109 @@
+Imports CabineTRACK_UI
+Imports CabineTRACKCoreLibrary
+
+''' <summary>
+''' Tools > Edit Stations: frmEditStations and frmEditStation over the station table of the SQL
+''' Server stand-in, which holds Alpha, Beta and Gamma at the start of each test.
+''' </summary>
+<TestFixture>
+Public Class StationEditorTests
+
+    <SetUp>
+    Public Sub ThreeStations()
+        SqlStandIn.Start()
+        SqlStandIn.Exec("DELETE FROM StationConfig")
+        For Each n In {1, 2, 3}
+            SqlStandIn.Exec("INSERT INTO StationConfig (Name, SerialNumber, IPAddress, StationNumber, ActivationKey, LicenseKey, CreationDate) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
+                            {"Alpha", "Beta", "Gamma"}(n - 1), "SN" & n, "10.0.0." & n, n, "AK" & n, "LK" & n, Date.Today)
+        Next
+    End Sub
+
+    Private Shared Function ShowEditor() As frmEditStations
+        Dim frm As New frmEditStations()
+        frm.Show()
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    Private Shared Function Names(frm As frmEditStations) As String
+        Return String.Join(",", frm.StationsListView.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
+    End Function
+
+    Private Shared Sub SelectRow(frm As frmEditStations, index As Integer)
+        frm.StationsListView.Items(index).Selected = True
+        Application.DoEvents()
+    End Sub
+
+    <Test>
+    Public Sub TheListFollowsTheSavedOrderAndAMoveIsSavedForTheGrid()
+        ApplicationValues.CommonVal_StationViewOrder = "Gamma,Alpha"
+        Dim frm = ShowEditor()
+        Assert.That(Names(frm), [Is].EqualTo("Gamma,Alpha,Beta"))
+        SelectRow(frm, 0)
+        Assert.That({frm.MoveUpButton.Enabled, frm.MoveDownButton.Enabled, frm.EditButton.Enabled}, [Is].EqualTo({False, True, True}))
+        frm.StationsListView.SelectedItems.Clear()
+        SelectRow(frm, 2)
+        Assert.That({frm.MoveUpButton.Enabled, frm.MoveDownButton.Enabled}, [Is].EqualTo({True, False}))
+        frm.MoveUpButton.PerformClick()
+        Assert.That(Names(frm), [Is].EqualTo("Gamma,Beta,Alpha"))
+        frm.Close()
+        Assert.That(frm.IsDirty)
+        Assert.That(ApplicationValues.CommonVal_StationViewOrder, [Is].EqualTo("Gamma,Beta,Alpha"))
+    End Sub
+
+    <Test>
+    Public Sub DeleteIsRefusedAndTheStationStays()
+        Dim frm = ShowEditor()
+        SelectRow(frm, 0)
+        Dim caption As String = Nothing
+        Dim closer As New Timer With {.Interval = 100}
+        AddHandler closer.Tick, Sub()
+                                    Dim box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f IsNot frm AndAlso f.Modal)
+                                    If box IsNot Nothing Then caption = box.Text : box.Close()
+                                End Sub
+        closer.Start()
+        frm.DeleteButton.PerformClick()
+        closer.Dispose()
+        frm.Close()
+        Assert.That(caption, [Is].EqualTo("Delete Station"))
+        Assert.That(SqlStandIn.Scalar("SELECT COUNT(*) FROM StationConfig"), [Is].EqualTo(3))
+    End Sub
+
+    <Test>
+    Public Sub TheStationDialogShowsTheStationAndTheLicenceCheckKeepsOkDisabled()
+        Dim stations = modStation.GetStations(CareTRACKDbConnection)
+        Using dlg As New frmEditStation(stations(1), stations)
+            dlg.Show()
+            Application.DoEvents()
+            Assert.That(dlg.Text, [Is].EqualTo("Edit Station Details"))
+            Assert.That({dlg.StationNameBox.Text, dlg.LicenseKeyBox.Text, dlg.ActivationKeyBox.Text}, [Is].EqualTo({"Beta", "LK2", "AK2"}))
+            Assert.That(dlg.StationNameBox.Enabled, [Is].False)
+            dlg.ActivationKeyBox.Text = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Beta|LK2"))
+            Assert.That(dlg.OkButton.Enabled, [Is].False)
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub TheNameRuleTakesAGoodNameAndRefusesABadOne()
+        Dim pattern = CStr(GetType(frmEditStation).GetField("NameRegex", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
+        Dim validator As New NorthernApex.Windows.Forms.FormValidator()
+        Dim box As New TextBox()
+        NorthernApex.Windows.Forms.ValidateControlValue.AddRegexRule(validator, box, "Press_2-B", pattern, False)
+        Assert.That(validator.IsValid, [Is].True)
+        box.Text = "2Press"
+        Assert.That(validator.IsValid, [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub AddAndUpdateReachTheTable()
+        Dim db = CareTRACKDbConnection
+        Dim stn As New StationMaster With {.Name = "Delta", .SerialNumber = "SN4", .StationNumber = 4, .ActivationKey = "AK4",
+                                           .LicenseKey = "LK4", .CreationDate = Date.Today, .AuthTimestamp = Date.Today}
+        Assert.That(modStation.AddStation(db, stn))
+        stn.LicenseKey = "LK4b"
+        Assert.That(modStation.UpdateStation(db, stn))
+        Assert.That(SqlStandIn.Scalar("SELECT LicenseKey FROM StationConfig WHERE Name = @p0", "Delta"), [Is].EqualTo("LK4b"))
+        Assert.That(modStation.GetStations(db).Select(Function(s) s.Name), [Is].EquivalentTo({"Alpha", "Beta", "Gamma", "Delta"}))
+    End Sub
+
+End Class
