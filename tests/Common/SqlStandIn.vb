@@ -17,6 +17,7 @@ Public Module SqlStandIn
         Dim line = Server.StandardOutput.ReadLine()
         If line Is Nothing OrElse Not line.StartsWith("Listening") Then Throw New InvalidOperationException("The SQL Server stand-in did not start; its error output says why.")
         AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() StopServer()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() StopServer()
     End Sub
 
     Public Sub StopServer()

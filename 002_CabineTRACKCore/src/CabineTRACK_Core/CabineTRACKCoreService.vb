@@ -1,17 +1,23 @@
+Imports System
 Imports System.ServiceModel
 Imports System.ServiceProcess
 
 Imports RenleTro
+Imports RenleTro.Logger
 Imports RenleTro.CabineTRACK.Omega
 Imports CabineTRACKCoreLibrary
 
 Namespace CabineTRACK_Core
 ''' <summary>
 ''' This class is repsonsible for any functions exposed by the CabineTRACK Core Service
+''' Service Control Implementation (PART OF THE DEMILITARIZED ZONE)
 ''' </summary>
 ''' <remarks></remarks>
-<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)>
-Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
+<ServiceBehavior(IncludeExceptionDetailInFaults:=True, InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)> _
+Public Class CabineTRACKCoreService
+
+    Inherits CabineTRACKCoreServiceContract
+    Implements ICabineTRACKCoreService
 
 #Region "Fields"
 
@@ -35,17 +41,20 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
     ''' <summary>
     ''' ScanMgr must not be Nothing because its events are hooked up at once, even though the other
     ''' methods check _ScanMgr for Nothing.
+    ''' One instance serves every call concurrently (Single with Multiple), so anything reached
+    ''' through SystemManager must cope with parallel callers.
     ''' </summary>
     Public Sub New(ScanMgr As SystemManager)
+        MyBase.New(ScanMgr)
 
         _ScanMgr = ScanMgr
 
         'Add Event handlers to allow us to call back to registered clients when changes happen in the core
-        AddHandler _ScanMgr.StationManager.StationAdded, AddressOf OnStationAdded
-        AddHandler _ScanMgr.StationManager.StationConfigurationUpdated, AddressOf OnStationConfigurationUpdated
-        AddHandler _ScanMgr.StationManager.StationStatusUpdated, AddressOf OnStationStatusUpdated
-        AddHandler _ScanMgr.StationManager.StationConnectionStatusChanged, AddressOf OnStationConnectionStatusChanged
-        AddHandler _ScanMgr.StationManager.StationStatusChanged, AddressOf OnStationStatusChanged
+        AddHandler _ScanMgr.StationAdded, AddressOf OnStationAdded
+        AddHandler _ScanMgr.StationModified, AddressOf OnStationConfigurationUpdated
+        AddHandler _ScanMgr.StationRemoved, AddressOf OnStationStatusUpdated
+        AddHandler _ScanMgr.StationConnectionStatusChanged, AddressOf OnStationConnectionStatusChanged
+        AddHandler _ScanMgr.StationStatusChanged, AddressOf OnStationStatusChanged
         AddHandler _ScanMgr.DatabaseConnectionStateChanged, AddressOf OnDatabaseConnectionStateChanged
 
     End Sub
@@ -59,14 +68,15 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
     End Function
 
     ''' <summary>
-    ''' Emergency through Debug inclusive counts as in range. Any other value is only logged as a
-    ''' warning.
+    ''' Emergency through Debug inclusive counts as in range and becomes the logger's level. Any other
+    ''' value is only logged as a warning.
     ''' </summary>
     Public Sub SetLogLevel(Level As Integer) Implements ICabineTRACKCoreService.SetLogLevel
         ' can only be called from within CabineTRACK
         If Level >= Logger.LogLevel.Emergency AndAlso Level <= Logger.LogLevel.Debug Then
 
             Logger.Instance.Log(Logger.LogLevel.Info, "Core Service is changing logging level to " & Level)
+            Logger.Level = CType(Level, Logger.LogLevel)
 
         Else
 
@@ -122,6 +132,18 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
         Return Nothing
     End Function
 
+    Public Function GetServer() As CabineTRACKServer
+        Return Me.SystemManager.CabineTRACKServer
+    End Function
+
+    Public Overrides Function GetSystemVersion() As VERSION
+        Return Me.SystemManager.SystemVersion
+    End Function
+
+    Public Sub ExceptionHandler(ByVal excep As System.Exception)
+        DiagnosticsLogger.WriteLine(LogLevel.HIGH_TYPICAL_DEBUG, "AlertingSystemCoreService.ExceptionHandler: caught exception: " & excep.ToString)
+    End Sub
+
 #End Region
 
 #Region "Private Methods called by callbacks"
@@ -134,9 +156,10 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
 
         ' Loop through the list of registered clients
         For Each clnt As ICabineTRACKCoreServiceCallback In m_CallbackClients
-            ' Each client gets its own Try so that one failure does not stop the rest. Only
-            ' CommunicationException is caught, so other exceptions, such as TimeoutException,
-            ' reach the event raiser and skip the remaining clients.
+            ' Each client gets its own Try so that one failure does not stop the rest. A client that
+            ' has gone shows as a CommunicationException, or under Mono as an ObjectDisposedException;
+            ' other exceptions, such as TimeoutException, reach the event raiser and skip the
+            ' remaining clients.
             Try
                 ' Based on the type of callback, handle forwarding the call on
                 Select Case cbType
@@ -151,8 +174,8 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
                     Case 4
                         clnt.OnStationStatusChanged(stationInfo)
                 End Select
-            Catch ce As CommunicationException
-                works.Remove(clnt)
+            Catch ce As Exception When TypeOf ce Is CommunicationException OrElse TypeOf ce Is ObjectDisposedException
+                works.Add(clnt)
                 Logger.Instance.Log(Logger.LogLevel.Warning, String.Format("Found a stale service callback notifier - {0}/{1}", ce.Message, ce.StackTrace))
             End Try
 
@@ -164,7 +187,8 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
             ' Each would throw InvalidOperationException.
             For Each stillWorks In works
                 Try
-                    Dim isPresent As Boolean = m_CallbackClients.Remove(stillWorks)
+                    ' Matched by reference: Equals on a callback channel would be sent to the client as a call.
+                    Dim isPresent As Boolean = CType(m_CallbackClients, List(Of ICabineTRACKCoreServiceCallback)).RemoveAll(Function(c) c Is stillWorks) > 0
                 Catch exc As Exception
                 End Try
             Next
@@ -181,8 +205,8 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
         For Each clnt As ICabineTRACKCoreServiceCallback In m_CallbackClients
             Try
                 clnt.OnDatabaseConnectionStateChanged(dbConnStatus)
-            Catch ce As CommunicationException
-                works.Remove(clnt)
+            Catch ce As Exception When TypeOf ce Is CommunicationException OrElse TypeOf ce Is ObjectDisposedException
+                works.Add(clnt)
                 Logger.Instance.Log(Logger.LogLevel.Warning, String.Format("Found a stale service callback notifier - {0}/{1}", ce.Message, ce.StackTrace))
             End Try
 
@@ -192,7 +216,8 @@ Public Class CabineTRACKCoreService : Implements ICabineTRACKCoreService
         If works.Count > 0 Then
             For Each stillWorks In works
                 Try
-                    Dim isPresent As Boolean = m_CallbackClients.Remove(stillWorks)
+                    ' Matched by reference: Equals on a callback channel would be sent to the client as a call.
+                    Dim isPresent As Boolean = CType(m_CallbackClients, List(Of ICabineTRACKCoreServiceCallback)).RemoveAll(Function(c) c Is stillWorks) > 0
                 Catch exc As Exception
                 End Try
             Next

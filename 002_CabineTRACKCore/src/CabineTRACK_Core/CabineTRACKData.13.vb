@@ -137,9 +137,9 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
                         Else
                             ReturnValue = RenleTro.CabineTRACK.Omega.AuthenticationReply.Create(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.ex_DatabaseTransaction, M_CANNOT_COMMUNICATE_WITH_STATION)
                         End If
-                        ' Raised with True even when the token reset failed, after either reply
+                        ' Raised with False (offline) even when the token reset failed, after either reply
                         ' has been built.
-                        RaiseEvent ClientConnectionChange(Record, True)
+                        RaiseEvent ClientConnectionChange(Record, False)
                     End If
                 End If
             Else

@@ -5,6 +5,7 @@ Imports System.Data.OleDb
 Imports System.Data.Odbc
 Imports RenleTro.CabineTRACK.Omega
 Imports RenleTro.Logger
+Imports RenleTro
 
 Namespace CabineTRACK_Core
 Partial Public Class CabineTRACKData

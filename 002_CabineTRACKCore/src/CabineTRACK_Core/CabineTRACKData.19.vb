@@ -32,6 +32,8 @@ Partial Public Class CabineTRACKData
     Public Enum InvalidTagReason As Integer
         BarcodeDoesNotExist = 1
         TIDDoesNotMatch = 2
+        OutsideTimeWindow = 3
+        ReturnWithoutUsingTagReader = 4
     End Enum
 
     ''' <summary>
@@ -42,6 +44,9 @@ Partial Public Class CabineTRACKData
         Active = 2
         Suspended = 3
         Closed = 4
+        Pending = 5
+        Failed = 6
+        InvalidTagOnDBInsert = 7
     End Enum
 
     Friend NotInheritable Class LookupCriteria

@@ -253,7 +253,7 @@ Namespace CabineTRACK_Core
         Private Function ReadDailyRecord(ByVal ConnParam As SqlConnection, barcodeparam As String, ByRef returnValue As RenleTro.CabineTRACK.Omega.DailyRecord) As Boolean
             Dim success As Boolean = True
             returnValue = Nothing
-            success = ReadDailyRecord(CType(ConnParam, IDbConnection), queryStringDailyTable, barcodeparam, returnValue)
+            success = ReadDailyRecord(CType(ConnParam, IDbConnection), queryStringDailyRecord, barcodeparam, returnValue)
             Return success
         End Function
 

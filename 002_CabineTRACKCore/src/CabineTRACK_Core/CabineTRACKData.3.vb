@@ -1,4 +1,6 @@
 Imports RenleTro.CabineTRACK.Omega
+Imports [Integer] = System.Int32
+Imports [Date] = System.DateTime
 
 Namespace CabineTRACK_Core
 Partial Public Class CabineTRACKData

@@ -36,7 +36,7 @@ Partial Public Class CabineTRACKData
                         ' DTable is handed out through ByRef from this point on. If an exception
                         ' is thrown while the fields are filled, the caller is left holding a
                         ' partly filled table.
-                        DTable = DailyTableFactory.Create()
+                        DTable = New DailyTable()
                         DTable.DailyRec = CreateColumnSchema()
                         With DTable.DailyRec
                             ' Text fields default to an empty string, counts to 0 and times to

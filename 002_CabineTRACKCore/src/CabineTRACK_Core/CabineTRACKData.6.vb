@@ -5,6 +5,7 @@ Imports System.Data.SqlClient
 Imports System.Xml.Serialization
 Imports System.ServiceModel
 Imports CabineTRACKCoreLibrary
+Imports RenleTro.CabineTRACK.Omega
 
 
 Namespace CabineTRACK_Core

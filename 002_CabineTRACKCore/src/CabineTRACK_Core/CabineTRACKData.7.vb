@@ -5,6 +5,7 @@ Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports System.Data.SqlTypes
 Imports RenleTro.CabineTRACK.Omega
+Imports RenleTro
 
 Namespace CabineTRACK_Core
 Partial Public Class CabineTRACKData
@@ -40,12 +41,12 @@ Partial Public Class CabineTRACKData
                     .Add(cGetParameter("@StationRef", SqlDbType.BigInt, iIna:=dr.StationNum))
                     ' CInt of True is -1 in VB, so a true test passes -1 rather than 1. With
                     ' Scan_Date at zero, this and the next three flags are all False.
-                    .Add(cGetParameter("@ConsolidateByBIN", SqlDbType.Bit, iIna:=CInt(dr.Scan_Date <> 0)))
-                    .Add(cGetParameter("@ConsolidateBinSequence", SqlDbType.Bit, iIna:=CInt(dr.Scan_Time <> 0 AndAlso dr.Scan_Date <> 0)))
-                    .Add(cGetParameter("@ConsolidateBySku", SqlDbType.Bit, iIna:=CInt(dr.visualind <> 0 AndAlso dr.Scan_Date <> 0)))
-                    .Add(cGetParameter("@ConsolidateByLot", SqlDbType.Bit, iIna:=CInt(dr.Bar_Code <> 0 AndAlso dr.Scan_Date <> 0)))
+                    .Add(cGetParameter("@ConsolidateByBIN", SqlDbType.Bit, iIna:=CInt(dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateBinSequence", SqlDbType.Bit, iIna:=CInt(dr.Scan_Time <> Nothing AndAlso dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateBySku", SqlDbType.Bit, iIna:=CInt(dr.visualind <> Nothing AndAlso dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateByLot", SqlDbType.Bit, iIna:=CInt(dr.Bar_Code <> Nothing AndAlso dr.Scan_Date <> Nothing)))
                     ' The tag flag is the only one that does not depend on Scan_Date.
-                    .Add(cGetParameter("@ConsolidateByTagFlag", SqlDbType.Bit, iIna:=CInt(dr.tag_id <> 0)))
+                    .Add(cGetParameter("@ConsolidateByTagFlag", SqlDbType.Bit, iIna:=CInt(dr.tag_id <> Nothing)))
                 End With ' * Parameters
             End With ' * Command
 

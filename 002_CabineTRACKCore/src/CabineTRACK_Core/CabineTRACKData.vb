@@ -12,9 +12,7 @@ Namespace CabineTRACK_Core
         Private Const EncodedKeyBlob As String = "AMAAMADGxG+dIk/VcFjy4l9ldGz29MXB2iXPePf0HWN7WofQEAeqIAok06TRry/nIc7fo0sDAAEAAQ=="
 
         Public Shared Event ClientStationNumberChange As ClientStationNumberChangeDelegate
-        Public Shared Event ClientStatusUpdate As ClientStatusUpdatedDelegate
         Public Shared Event ClientTransactionReceived As ClientTransactionReceivedDelegate
-        Public Shared Event ClientConnectionChanged As ClientConnectionChangeDelegate
         Public Shared Event UnAuthorizedClientConnect As UnAuthorizedClientConnectDelegate
         Public Shared Event SqlConnectionStateChange As SqlConnectionStateChangeDelegate
         Public Shared Event OdbcConnectionStateChange As OdbcConnectionStateChangeDelegate
@@ -95,7 +93,7 @@ Namespace CabineTRACK_Core
 
                     ' This is raised on every path that reached the database, failed
                     ' authentications included.
-                    RaiseEvent ClientConnectionChanged(Station, CabineTRACKData.StationExists(Station) = (Holders.ResourceReader.ReadInt(152) <> 0))
+                    RaiseEvent ClientConnectionChange(Station, CabineTRACKData.StationExists(Station) = (Holders.ResourceReader.ReadInt(152) <> 0))
                 Else
                     ReturnVal = New AuthenticationReply(CType(Holders.ResourceReader.ReadInt(156), ErrorCode), " SQL Server Connection could not be established.")
                 End If

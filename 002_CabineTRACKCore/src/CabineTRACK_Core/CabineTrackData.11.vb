@@ -1,5 +1,6 @@
 Imports System.Data.Odbc
 Imports RenleTro.Logger
+Imports RenleTro
 
 Namespace CabineTRACK_Core
 Partial Public Class CabineTRACKData

@@ -18,7 +18,16 @@ Public Class DBManager
 
 
     Public Sub New()
+        ConnectionString = Holders.ConnectionStrings.BuildSqlConnectionString()
     End Sub
+
+    ''' <summary>
+    ''' Asks the station at this address to read its site master again. Stations call the Core, not the other
+    ''' way round, so no request can be sent: always False.
+    ''' </summary>
+    Public Function SendReadSiteMaster(ByVal IPAddress As String) As Boolean
+        Return False
+    End Function
 
     ''' <summary>
     ''' get station list from the system
@@ -26,8 +35,9 @@ Public Class DBManager
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetStationList() As List(Of CabineTRACKCoreLibrary.StationMaster)
-        ' Always returned, never Nothing. A read error, such as a DBNull in any of these columns,
-        ' ends the loop, and the rows already read are returned.
+        ' Always returned, never Nothing. AuthToken and AuthTimestamp are NULL for a station not signed
+        ' in; any other read error, such as a DBNull in another column, ends the loop, and the rows
+        ' already read are returned.
         Dim StationList As New List(Of CabineTRACKCoreLibrary.StationMaster)
         Try
             Using cn As SqlConnection = OpenConnection()
@@ -40,8 +50,8 @@ Public Class DBManager
                             .SerialNumber = r.GetString(r.GetOrdinal("SerialNumber"))
                             .IPAddress = r.GetString(r.GetOrdinal("IPAddress"))
                             .StationNumber = r.GetInt32(r.GetOrdinal("StationNumber"))
-                            .AuthToken = r.GetString(r.GetOrdinal("AuthToken"))
-                            .AuthTimestamp = r.GetDateTime(r.GetOrdinal("AuthTimestamp"))
+                            .AuthToken = ToString(r("AuthToken"))
+                            .AuthTimestamp = ToDateTime(r("AuthTimestamp"))
                             .ActivationKey = r.GetString(r.GetOrdinal("ActivationKey"))
                             .LicenseKey = r.GetString(r.GetOrdinal("LicenseKey"))
                             .CreationDate = r.GetDateTime(r.GetOrdinal("CreationDate"))
@@ -177,7 +187,7 @@ Public Class DBManager
         End Try
         Return ReturnValue
     End Function
-    Private Sub LogTagObservationToFile(ByVal TagObservation As CabineTRACK.Omega.TagObservation)
+    Private Sub LogTagObservationToFile(ByVal TagObservation As RenleTro.CabineTRACK.Omega.TagObservation)
         ' Calls the two-string overload, with ToString() as the logged text.
         LogTagObservationToFile("TagObservation", TagObservation.ToString())
     End Sub

@@ -45,6 +45,7 @@ Namespace CabineTRACK_Core
             Static zDateFound As DateTime = DateTime.MinValue
             Static bInitialized As Boolean = False
 
+            InitManager()
             ThreadReady(Me)
 
             Do
@@ -128,6 +129,7 @@ Namespace CabineTRACK_Core
 
             Loop Until bStop
 
+            ShutdownManager()
             ThreadDone(Me)
         End Sub
 
@@ -261,9 +263,9 @@ Namespace CabineTRACK_Core
 
             DbManager.CheckOdbcConnection()
 
-            AddHandler CabineTRACKData.OdbcConnectionStateChanged, AddressOf shCIPOdbc_OnConnectionStateChanged
+            AddHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf shCIPOdbc_OnConnectionStateChanged
 
-            AddHandler CabineTRACKData.TransactionLogged, AddressOf shCIPResultsThread_Stopped
+            AddHandler CabineTRACKData.R4SyncTransactionLogged, AddressOf shCIPResultsThread_Stopped
             Log(LogLevel.Info, "CIP After CIP Transaction Change Handler Added.")
 
         End Sub

@@ -1,5 +1,6 @@
 Imports CabineTRACKCoreLibrary
 Imports RenleTro.Logger
+Imports CoreClient = CabineTRACK_Core.CabineTRACKData
 
 Namespace CabineTRACK_Core
 Public Class StationManager
@@ -53,6 +54,7 @@ Public Class StationManager
     Protected Overrides Sub ThreadMain()
         Dim Shutdown As Boolean = False
         Dim ShutdownReported As Boolean = False
+        Me.InitManager()
 
         ' Wait for all of the other core managers to shutdown (or time out)
         While Not ShutdownReported And Not Shutdown
@@ -76,7 +78,7 @@ Public Class StationManager
             If Me.mUpdateStationList.WaitOne(0, False) Then
                 ' Explicit request to update the list of stations
                 Dim I As Boolean = Me.mUpdateStationList.Reset()
-                Me.InitializeAllStations()
+                Me.ResetAllStations()
             ElseIf Me.mCheckForIdleStationsEvent.WaitOne(0, False) Then
                 ' Check for Idle stations because it's been 'Check for Idle Stations Timeout' (45 second default)
                 Dim I As Boolean = Me.mCheckForIdleStationsEvent.Reset()
@@ -98,6 +100,7 @@ Public Class StationManager
         ' This is the last thing the service manager thread should
         ' do.  Call this when the manager shutdown is complete and
         ' before the thread exits.
+        Me.ShutdownManager()
         Me.ThreadShutdown()
     End Sub
 
@@ -105,7 +108,7 @@ Public Class StationManager
         InitManager = True
 
         ' Create a new DB Manager instance locally
-        mDBMgr = New CabineTRACKCoreLibrary.DBManager
+        mDBMgr = New DBManager
         cLogger.Log(LogLevel.ALERT, "Core Station Manager started Init......")
         ' If loading fails or the DB has no stations, the DB manager is dropped and no client
         ' handlers or timer are set up.
@@ -153,7 +156,7 @@ Public Class StationManager
             Dim Connected As Boolean = mDBMgr.Connect()
 
             ' Get a list of all stations in the DB
-            Dim StnMasters As List(Of StationMaster) = mDBMgr.GetStationMasters
+            Dim StnMasters As List(Of StationMaster) = mDBMgr.GetStationList
             If StnMasters.Count > 0 Then
                 ' Add the stations
                 Me.mStnInfoList = New List(Of StationInfo)
@@ -185,7 +188,7 @@ Public Class StationManager
 
             ' Get a list of all Station Masters
             SyncLock Me.mStnInfoList
-                Dim DBStns As List(Of StationMaster) = mDBMgr.GetStationMasters
+                Dim DBStns As List(Of StationMaster) = mDBMgr.GetStationList
                 ' Removals are collected first because the list cannot be changed while it is
                 ' being enumerated.
                 Dim RemovedStns As New List(Of StationInfo)

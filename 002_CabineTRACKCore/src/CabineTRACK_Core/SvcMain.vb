@@ -38,8 +38,8 @@ Public Class SvcMain
         Me.EventLog.Source = EVENTLOGGER_SOURCE
         ' Creating an event source writes to the registry and needs administrative rights, so the
         ' first start must run under an account that has them.
-        If Not Diagnostics.EventLog.SourceExists(EVENTLOGGER_SOURCE) Then
-            Diagnostics.EventLog.CreateEventSource(EVENTLOGGER_SOURCE, EVENTLOGGER_LOGNAME)
+        If Not System.Diagnostics.EventLog.SourceExists(EVENTLOGGER_SOURCE) Then
+            System.Diagnostics.EventLog.CreateEventSource(EVENTLOGGER_SOURCE, EVENTLOGGER_LOGNAME)
         End If
     End Sub
 
@@ -77,7 +77,7 @@ Public Class SvcMain
         ' This listener writes to the same log and source as the service's own entries.
         Logger.Register(New EventLogListener(LogLevel.LOW_SPECIFIC_DEBUG, EVENTLOGGER_SOURCE, EVENTLOGGER_LOGNAME))
 
-        mSysMgr = New SystemManager()
+        mSysMgr = SystemManager.GetInstance()
         mCabineTRACKCoreService = New CabineTRACKCoreService(mSysMgr)
 
         ' A ServiceHost built from an instance requires InstanceContextMode.Single on the service,
@@ -99,6 +99,10 @@ Public Class SvcMain
 
         Me.EventLog.WriteEntry("Service control stopped.", EventLogEntryType.Information)
         mSysMgr.Shutdown(DEFAULT_SHUTDOWN_PRIORITY)
+        ' The managers stop their workers (up to 10 s each) before the hosts close and the process ends.
+        mSysMgr.Stop(25000)
+        mHost.Close()
+        mDataHost.Close()
 
     End Sub
 

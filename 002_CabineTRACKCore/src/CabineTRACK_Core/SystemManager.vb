@@ -55,7 +55,7 @@ Public Class SystemManager
     ''' mStnMgr is Nothing until InitManager has run on the manager thread.
     ''' </summary>
     Public Sub UpdateStationList()
-        mStnMgr.LoadStationList()
+        mStnMgr.UpdateStationList()
     End Sub
 
 
@@ -67,6 +67,15 @@ Public Class SystemManager
             Return LOC_SYSTEM_MANAGER
         End Get
     End Property
+
+    ''' <summary>The Core's version, as GetSystemVersion sends it.</summary>
+    Public ReadOnly Property SystemVersion() As VERSION
+        Get
+            Return New VERSION With {.Text = GetType(SystemManager).Assembly.GetName().Version.ToString()}
+        End Get
+    End Property
+
+    Public ReadOnly Property CabineTRACKServer() As CabineTRACKServer = New CabineTRACKServer()
 #End Region
 
 #Region " Events "
@@ -108,10 +117,10 @@ Public Class SystemManager
 
         ' Database handlers are attached before any worker starts, so state changes raised during
         ' startup are forwarded.
-        AddHandler CabineTRACKData.OdbcConnectionStateChanged, AddressOf OdbcConnectionStateChanged
-        AddHandler CabineTRACKData.SqlConnectionStateChanged, AddressOf SqlConnectionStateChanged
+        AddHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf OdbcConnectionStateChanged
+        AddHandler CabineTRACKData.SqlConnectionStateChange, AddressOf SqlConnectionStateChanged
 
-        mStnMgr = StationManager.GetInstance()
+        mStnMgr = New StationManager()
         ' Handlers are attached before Start and LoadStationList, so stations reported by the
         ' first load reach listeners.
         AddHandler mStnMgr.StationAdded, AddressOf mStnMgr_StationAdded
@@ -120,9 +129,9 @@ Public Class SystemManager
         AddHandler mStnMgr.StationConnectionStatusChanged, AddressOf mStnMgr_StationConnectionStatusChanged
         AddHandler mStnMgr.StationStatusChanged, AddressOf mStnMgr_StationStatusChanged
         mStnMgr.Start()
-        mStnMgr.LoadStationList()
+        mStnMgr.UpdateStationList()
 
-        mR4SyncMgr = R4SyncManager.GetInstance()
+        mR4SyncMgr = New R4SyncManager()
         mR4SyncMgr.Start()
 
     End Sub
@@ -132,7 +141,7 @@ Public Class SystemManager
     ''' </summary>
     Public Function GetAllStations() As List(Of StationInfo)
         If mStnMgr IsNot Nothing Then
-            Return mStnMgr.Stations
+            Return mStnMgr.GetStationList()
         Else
             Return New List(Of StationInfo)
         End If
