@@ -1,6 +1,6 @@
 ' Test helper: runs the SQL Server stand-in (stubs/SqlServer) on port 14331 with a fresh database, and runs setup SQL on it.
 Public Module SqlStandIn
-    Public Const ConnectionString As String = "Data Source=127.0.0.1,14331;Initial Catalog=RFID_Test;User ID=cabinetrack;Password=cabinetrack"
+    Public Const ConnectionString As String = "Data Source=127.0.0.1,14331;Initial Catalog=RFID_Test;User ID=cabinetrack;Password=cabinetrack;Enlist=false"
     Private Server As Process
     Private DatabaseFile As String
 

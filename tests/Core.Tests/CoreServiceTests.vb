@@ -89,8 +89,8 @@ Public Class CoreServiceTests
     End Function
 
     ''' <summary>
-    ''' Asks the service to reload its stations until the client hears the named change (the stand-in at times
-    ''' still answers the first read after another connection's write from before it).
+    ''' Asks the service to reload its stations until the client hears the named change (the reload runs on the
+    ''' station manager's thread, and its callback arrives after the call returns).
     ''' </summary>
     Private Sub Reload(type As EventType, name As String)
         Dim before = Heard(type, name)
