@@ -96,11 +96,11 @@ Namespace CabineTRACK_Core
         End Function
 
         Friend Shared Function NumberOf(value As Object) As Integer
-            Return If(value Is Nothing OrElse IsDBNull(value), 0, CInt(value))
+            Return Holders.Holder103.Apply(value, 0)
         End Function
 
         Friend Shared Function DoubleOf(value As Object) As Double
-            Return If(value Is Nothing OrElse IsDBNull(value), 0, CDbl(value))
+            Return DBUtil.AsDouble(value, 0)
         End Function
 
         Friend Shared Function DateOf(value As Object, fallback As Date) As Date

@@ -82,7 +82,7 @@ Namespace Holders
 
     Friend NotInheritable Class InstanceHolder078
         Friend Shared Function Apply(ByVal value As Object, ByVal defaultValue As Date) As Date
-            Return If(value Is Nothing OrElse Convert.IsDBNull(value), defaultValue, Convert.ToDateTime(value))
+            Return CabineTRACK_Core.BaseUtil.DateOf(value, defaultValue)
         End Function
 
         Friend Shared Function Invoke(ByVal value As Object, ByVal defaultValue As Date) As Date
@@ -92,7 +92,7 @@ Namespace Holders
 
     Friend NotInheritable Class InstanceHolder018
         Friend Shared Function Apply(ByVal value As Object, ByVal defaultValue As Double) As Double
-            Return If(value Is Nothing OrElse Convert.IsDBNull(value), defaultValue, Convert.ToDouble(value))
+            Return CabineTRACK_Core.DBUtil.AsDouble(value, defaultValue)
         End Function
     End Class
 
