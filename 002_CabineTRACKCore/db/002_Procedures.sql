@@ -29,13 +29,14 @@ BEGIN
 END
 GO
 
+-- The station that holds this activation key (AuthenticateStation passes the key as @AuthToken).
 CREATE PROCEDURE cabinetrack.prGetAuthenticatedStationMaster
-    @AuthToken nvarchar(100)
+    @AuthToken nvarchar(1300)
 AS
 BEGIN
     SET NOCOUNT ON;
     SELECT Name, SerialNumber, IPAddress, StationNumber, AuthToken, AuthTimestamp, ActivationKey, LicenseKey
-        FROM dbo.StationConfig WHERE AuthToken = @AuthToken;
+        FROM dbo.StationConfig WHERE ActivationKey = @AuthToken;
 END
 GO
 

@@ -109,10 +109,29 @@ Public Class StationCallsTests
 
     <Test>
     Public Sub StationLogOff_RepliesWithTheTokenAndClearsTheNumber()
-        Dim reply = Svc.StationLogOff(Token)
-        Assert.That(reply.ErrCode, [Is].EqualTo(ErrorCode.Success))
-        Assert.That(reply.AuthToken, [Is].EqualTo(Token))
+        Dim changed As StationMaster = Nothing
+        Dim handler As CoreData.ClientStationNumberChangeDelegate = Sub(m) changed = m
+        AddHandler CoreData.ClientStationNumberChange, handler
+        Try
+            Dim reply = Svc.StationLogOff(Token)
+            Assert.That(reply.ErrCode, [Is].EqualTo(ErrorCode.Success))
+            Assert.That(reply.AuthToken, [Is].EqualTo(Token))
+            ' The reply and the station that the Core takes from the event carry the cleared number.
+            Assert.That({reply.StationNumber, changed.StationNumber}, [Is].EqualTo({0, 0}))
+        Finally
+            RemoveHandler CoreData.ClientStationNumberChange, handler
+        End Try
         Assert.That(SqlStandIn.Scalar("SELECT StationNumber FROM StationConfig WHERE SerialNumber = 'SN-T1'"), [Is].EqualTo(0))
+    End Sub
+
+    <Test>
+    Public Sub AuthenticateStation_AKnownKeyReachesTheLicenceCheckAndGetsNoToken_AnUnknownKeyFails()
+        ' The licence reader yields no activation code, so the known station's key fails the comparison.
+        Dim known = Svc.AuthenticateStation("key")
+        Assert.That(known.ErrMsg, [Is].EqualTo(" Serial Number Already Registered."))
+        Assert.That(known.AuthToken, [Is].Null.Or.Empty)
+        Assert.That(SqlStandIn.Scalar("SELECT AuthToken FROM StationConfig WHERE SerialNumber = 'SN-T1'"), [Is].EqualTo(Token))
+        Assert.That(Svc.AuthenticateStation("no-such-key").ErrCode, [Is].EqualTo(ErrorCode.AuthenticationFailure))
     End Sub
 
     <Test>

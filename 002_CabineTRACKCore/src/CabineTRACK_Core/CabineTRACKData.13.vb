@@ -97,6 +97,8 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
                         ReturnValue = RenleTro.CabineTRACK.Omega.AuthenticationReply.Create(Record.ErrCode, Record.ErrMsg)
                     Else
                         If (IsSerialNumberRegistered(DBConn, Record)) Then
+                            ' The log-off cleared the stored number; the reply and the event carry it.
+                            Record.StationNumber = 0
                             ReturnValue = RenleTro.CabineTRACK.Omega.AuthenticationReply.Create(Record.AuthToken, Record.StationNumber)
                         Else
                             ReturnValue = RenleTro.CabineTRACK.Omega.AuthenticationReply.Create(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.ex_DatabaseTransaction, M_CANNOT_COMMUNICATE_WITH_STATION)

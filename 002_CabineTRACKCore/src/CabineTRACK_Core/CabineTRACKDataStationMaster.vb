@@ -137,7 +137,7 @@ Namespace CabineTRACK_Core
         End Function
 
         ''' <summary>
-        ''' Looks the station up by authToken. Failures come back as an ErrorToken result rather
+        ''' Looks the station up by the key passed as authToken (its activation key). Failures come back as an ErrorToken result rather
         ''' than an exception: AuthenticationFailure when no row matches, InfrastructureFault when
         ''' the query throws.
         ''' </summary>
