@@ -71,6 +71,13 @@ Namespace CabineTRACKCoreLibrary
         End Function
 
         ''' <summary>
+        ''' Ends the connection to the Core; its notices stop.
+        ''' </summary>
+        Public Sub Close()
+            CType(mService, ICommunicationObject).Abort()
+        End Sub
+
+        ''' <summary>
         ''' Not bound to the caller's synchronization context, so a call made from a WinForms thread
         ''' does not wait on that same thread for its callbacks.
         ''' </summary>

@@ -128,6 +128,8 @@ Public Class frmMain
             ' Make sure that changes in station name and serial number make it to the UI.
             If frmStationEditor.IsDirty AndAlso m_CabineTRACKCoreClient IsNot Nothing Then
 
+                ' The Core reads the station table again; what changed also arrives as its callbacks.
+                m_CabineTRACKCoreClient.UpdateStationList()
                 lstStationInfo = m_CabineTRACKCoreClient.GetStationInfo()
 
                 ' Update UI 
@@ -151,8 +153,9 @@ Public Class frmMain
         Try
             Dim result As DialogResult = frmOptionsDlg.ShowDialog()
 
-            ' On a failed connection the service monitor is loaded again. That replaces
-            ' m_DBManager and resets every status label to down until new events arrive.
+            ' On a failed connection the service monitor is loaded again. That replaces the
+            ' monitor, the Core client and m_DBManager, and resets every status label to down
+            ' until new events arrive.
             If Not m_DBManager.ConnectToDatabase() Then
                 LoadServiceMonitor()
             End If
@@ -219,7 +222,8 @@ Public Class frmMain
                         Const METHOD_NAME_CONST As String = "UpdateDataGridView"
 
                         m_Logger.Log(NorthernApex.Logger.LogLevel.Information, METHOD_NAME_CONST, stnInfo.StnMaster.ToString())
-                        AddDataGridViewRow(stnInfo)
+                        ' A station that the list read after a reload already shows is not added twice.
+                        UpdateDataGridView(stnInfo)
 
                     Case CabineTRACKCoreLibrary.CabineTRACKCoreClient.StationEventType.StationResponse
                         UpdateStationOnlineStatus(stnInfo)
@@ -280,6 +284,9 @@ Public Class frmMain
     ''' </summary>
     Private Sub LoadServiceMonitor()
 
+        ' A monitor and Core client loaded before are closed, so that they are replaced, not doubled.
+        CloseServiceMonitor()
+
         ' Lets pending window messages run before the setup work begins.
         Application.DoEvents()
 
@@ -311,6 +318,8 @@ Public Class frmMain
 
             RemoveHandler m_CabineTRACKCoreClient.StationEvent, AddressOf m_CabineTRACKClientService_StationEventInvoke
             RemoveHandler m_CabineTRACKCoreClient.DatabaseStateChanged, AddressOf m_CabineTRACKClientService_DatabaseStateChangedInvoke
+            m_CabineTRACKCoreClient.Close()
+            m_CabineTRACKCoreClient = Nothing
 
         End If
 

@@ -86,8 +86,12 @@ Namespace NorthernApex.Data
             reader.Close()
         End Sub
 
-        ''' <summary>The date as a quoted SQL literal.</summary>
+        ''' <summary>
+        ''' The date as a quoted SQL literal; an unset date (Date.MinValue) as NULL, with a space after it
+        ''' (the callers put the next word straight after the closing quote).
+        ''' </summary>
         Protected Function SqlDate(ByVal value As Date) As String
+            If value = Date.MinValue Then Return "NULL "
             Return "'" & value.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) & "'"
         End Function
 

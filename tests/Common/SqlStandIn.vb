@@ -20,6 +20,16 @@ Public Module SqlStandIn
         AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() StopServer()
     End Sub
 
+    ''' <summary>
+    ''' Points the Core's SQL settings at the stand-in. Mono reads application settings from the entry program's
+    ''' config (the test runner's), so the Core's own are set here.
+    ''' </summary>
+    Public Sub PointTheCoreAtIt(core As Reflection.Assembly)
+        Dim settings = CType(core.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
+        Dim builder As New SqlClient.SqlConnectionStringBuilder(ConnectionString)
+        settings("SQLDataSource") = builder.DataSource : settings("SQLIntegratedSecurity") = False : settings("SQLUser") = builder.UserID : settings("SQLPassword") = builder.Password
+    End Sub
+
     Public Sub StopServer()
         If Server Is Nothing Then Return
         If Not Server.HasExited Then Server.Kill()

@@ -16,10 +16,7 @@ Public Class StationCallsTests
     <OneTimeSetUp>
     Public Sub StartService()
         SqlStandIn.Start()
-        ' Mono reads application settings from the entry program's config (the test runner's), so the Core's SQL settings are set here.
-        Dim settings = CType(GetType(CoreData).Assembly.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
-        Dim builder As New SqlClient.SqlConnectionStringBuilder(SqlStandIn.ConnectionString)
-        settings("SQLDataSource") = builder.DataSource : settings("SQLIntegratedSecurity") = False : settings("SQLUser") = builder.UserID : settings("SQLPassword") = builder.Password
+        SqlStandIn.PointTheCoreAtIt(GetType(CoreData).Assembly)
         Host = New ServiceHost(GetType(CoreData))
         If Host.Description.Endpoints.Count = 0 Then Host.AddServiceEndpoint(GetType(ICabineTRACKData), New BasicHttpBinding(), Address)
         Try

@@ -31,6 +31,7 @@ Public Class MainWindowTests
         Implements ICabineTRACKCoreService
         Public Stations As New List(Of StationInfo)
         Public Callback As ICabineTRACKCoreServiceCallback
+        Public ReadOnly Callbacks As New List(Of ICabineTRACKCoreServiceCallback)
         Public Reloads As Integer
         Public Function GetVersion() As String Implements ICabineTRACKCoreService.GetVersion
             Return ""
@@ -39,6 +40,7 @@ Public Class MainWindowTests
         End Sub
         Public Sub RegisterForStationStatus() Implements ICabineTRACKCoreService.RegisterForStationStatus
             Callback = OperationContext.Current.GetCallbackChannel(Of ICabineTRACKCoreServiceCallback)()
+            Callbacks.Add(Callback)
         End Sub
         Public Function GetAllStations() As List(Of StationInfo) Implements ICabineTRACKCoreService.GetAllStations
             Return Stations
@@ -51,6 +53,21 @@ Public Class MainWindowTests
             Return New List(Of DatabaseStatus) From {New DatabaseStatus("SQL", True, ""), New DatabaseStatus("ODBC", False, "")}
         End Function
     End Class
+
+    Private Shared Function OpenCore(service As TestCoreService) As ServiceHost
+        Dim host As New ServiceHost(service)
+        host.AddServiceEndpoint(GetType(ICabineTRACKCoreService), New NetTcpBinding(SecurityMode.None), "net.tcp://localhost:18731/CabineTRACKCoreService")
+        ' Opened on another thread: Mono's ServiceHost.Open leaves an ambient transaction on the
+        ' opening thread, which SqlClient would then try to enlist in.
+        Threading.Tasks.Task.Run(Sub() host.Open()).Wait()
+        Return host
+    End Function
+
+    ''' <summary>The service monitor's report on the Core.</summary>
+    Private Shared Sub Report(frm As frmMain, status As ServiceControllerStatus)
+        GetType(frmMain).GetMethod("m_CabineTRACKCoreServiceMonitor_StatusChanged", BindingFlags.NonPublic Or BindingFlags.Instance).
+            Invoke(frm, New Object() {"CabineTRACK_Core", status})
+    End Sub
 
     Friend Shared Function ShowMain() As frmMain
         Dim frm As New frmMain()
@@ -82,18 +99,11 @@ Public Class MainWindowTests
     Public Sub TheGridShowsTheCoresStationsInTheSavedOrderAndFollowsItsEvents()
         Dim service As New TestCoreService
         service.Stations.AddRange({Station("A", "10.0.0.1", False), Station("B", "10.0.0.2", False), Station("C", "10.0.0.3", False)})
-        Dim host As New ServiceHost(service)
-        host.AddServiceEndpoint(GetType(ICabineTRACKCoreService), New NetTcpBinding(SecurityMode.None), "net.tcp://localhost:18731/CabineTRACKCoreService")
-        ' Opened on another thread: Mono's ServiceHost.Open leaves an ambient transaction on the
-        ' opening thread, which SqlClient would then try to enlist in.
-        Threading.Tasks.Task.Run(Sub() host.Open()).Wait()
+        Dim host = OpenCore(service)
         ApplicationValues.CommonVal_StationViewOrder = "C,A"
         Dim frm = ShowMain()
         Try
-            ' The service monitor's reports on the Core.
-            Dim report = Sub(status As ServiceControllerStatus) GetType(frmMain).GetMethod("m_CabineTRACKCoreServiceMonitor_StatusChanged",
-                BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, New Object() {"CabineTRACK_Core", status})
-            report(ServiceControllerStatus.Running)
+            Report(frm, ServiceControllerStatus.Running)
             Assert.That(String.Join(",", frm.StationStatusGrid.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(0).Value)), [Is].EqualTo("C,A,B"))
             Assert.That({frm.HostServiceStatus.Text, frm.SqlDatabaseStatus.Text, frm.OdbcDatabaseStatus.Text},
                         [Is].EqualTo({"CabineTRACK Core: Running", "SQL: Up", "ODBC: Down"}))
@@ -109,7 +119,7 @@ Public Class MainWindowTests
 
             frm.ForceDatabaseUpdateMenuItem.PerformClick()
             Assert.That(service.Reloads, [Is].EqualTo(1))
-            report(ServiceControllerStatus.Stopped)
+            Report(frm, ServiceControllerStatus.Stopped)
             Assert.That({frm.HostServiceStatus.Text, frm.SqlDatabaseStatus.Text}, [Is].EqualTo({"CabineTRACK Core: Stopped", "SQL: Down"}))
         Finally
             frm.Close()
@@ -135,22 +145,51 @@ Public Class MainWindowTests
         End Try
     End Sub
 
+    ''' <summary>Tools > Options, with this password typed in and OK pressed.</summary>
+    Private Shared Sub SaveOptions(frm As frmMain, password As String)
+        Dim filler As New Timer With {.Interval = 100}
+        AddHandler filler.Tick, Sub()
+                                    Dim dlg = Application.OpenForms.OfType(Of frmOptions)().FirstOrDefault()
+                                    If dlg IsNot Nothing Then dlg.PasswordBox.Text = password : dlg.OkButton.PerformClick()
+                                End Sub
+        filler.Start()
+        frm.MnuToolsOptions.PerformClick()
+        filler.Dispose()
+    End Sub
+
     <Test>
-    Public Sub OptionsSavesTheDatabaseSettingsThatTheNextConnectionUses()
+    Public Sub OptionsWithAWrongThenTheRightPasswordKeepsOneCoreConnectionAndEachStationOnce()
         SqlStandIn.Start()
-        Dim db = CareTRACKDbConnection
-        Using dlg As New frmOptions()
-            dlg.Show()
-            dlg.PasswordBox.Text = "wrong"
-            dlg.OkButton.PerformClick()
-        End Using
+        Dim service As New TestCoreService
+        service.Stations.AddRange({Station("A", "10.0.0.1", False), Station("B", "10.0.0.2", False)})
+        Dim host = OpenCore(service)
+        Dim frm = ShowMain()
         Try
-            Assert.That(CabineTRACK_UI.My.Settings.DbLoginPassword, [Is].EqualTo("wrong"))
-            Assert.That(db.ConnectToDatabase(), [Is].False)
+            Report(frm, ServiceControllerStatus.Running)
+            ' The failed connection loads the service monitor again, which reports the Core running.
+            SaveOptions(frm, "wrong")
+            Assert.That(CareTRACKDbConnection.ConnectToDatabase(), [Is].False)
+            Report(frm, ServiceControllerStatus.Running)
+            SaveOptions(frm, "cabinetrack")
+            Assert.That(CareTRACKDbConnection.ConnectToDatabase())
+
+            For Each callback In service.Callbacks
+                Try
+                    callback.OnStationAdded(Station("C", "10.0.0.3", False))
+                Catch ex As Exception ' a client that the UI closed
+                End Try
+            Next
+            WaitFor(Function() Row(frm, "C") IsNot Nothing)
+            Threading.Thread.Sleep(300)
+            Application.DoEvents()
+            Assert.That(frm.StationStatusGrid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value)), [Is].EquivalentTo({"A", "B", "C"}))
+            Dim connections = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+            Assert.That(connections.Count(Function(c) c.RemoteEndPoint.Port = 18731 AndAlso c.State = Net.NetworkInformation.TcpState.Established), [Is].EqualTo(1))
         Finally
             CabineTRACK_UI.My.Settings.DbLoginPassword = "cabinetrack"
+            frm.Close()
+            host.Close()
         End Try
-        Assert.That(db.ConnectToDatabase(), [Is].True)
     End Sub
 
     <Test>

@@ -94,16 +94,34 @@ Public Class StationEditorTests
         Assert.That(validator.IsValid, [Is].False)
     End Sub
 
+    ''' <summary>What frmEditStation's AssignData builds: the name, the serial box's text and the two keys.</summary>
+    Private Shared Function FromTheDialog(name As String, key As String) As StationMaster
+        Return New StationMaster With {.Name = name, .SerialNumber = "", .ActivationKey = "AK-" & key, .LicenseKey = "LK-" & key}
+    End Function
+
     <Test>
-    Public Sub AddAndUpdateReachTheTable()
-        Dim db = CareTRACKDbConnection
-        Dim stn As New StationMaster With {.Name = "Delta", .SerialNumber = "SN4", .StationNumber = 4, .ActivationKey = "AK4",
-                                           .LicenseKey = "LK4", .CreationDate = Date.Today, .AuthTimestamp = Date.Today}
-        Assert.That(modStation.AddStation(db, stn))
-        stn.LicenseKey = "LK4b"
-        Assert.That(modStation.UpdateStation(db, stn))
-        Assert.That(SqlStandIn.Scalar("SELECT LicenseKey FROM StationConfig WHERE Name = @p0", "Delta"), [Is].EqualTo("LK4b"))
-        Assert.That(modStation.GetStations(db).Select(Function(s) s.Name), [Is].EquivalentTo({"Alpha", "Beta", "Gamma", "Delta"}))
+    Public Sub AnEditSavedThroughModStationChangesThatRowAloneAndKeepsItsNumberAndToken()
+        ' A token with no token time: the update writes that unset time back as NULL.
+        SqlStandIn.Exec("UPDATE StationConfig SET AuthToken = 'token-2' WHERE Name = 'Beta'")
+        SqlStandIn.Exec("INSERT INTO StationConfig (Name, SerialNumber, ActivationKey, LicenseKey, CreationDate) VALUES ('New', '', 'AK0', 'LK0', @p0)", Date.Today)
+        Dim stn = FromTheDialog("Beta", "edited")
+        Assert.That(modStation.UpdateStation(CareTRACKDbConnection, stn))
+        ' The editor's list shows what the object now holds.
+        Assert.That({stn.SerialNumber, stn.IPAddress, CStr(stn.StationNumber)}, [Is].EqualTo({"SN2", "10.0.0.2", "2"}))
+        Assert.That(SqlStandIn.Scalar("SELECT COUNT(*) FROM StationConfig WHERE Name = 'Beta' AND StationNumber = 2 AND AuthToken = 'token-2' AND LicenseKey = 'LK-edited'"), [Is].EqualTo(1))
+        Assert.That(SqlStandIn.Scalar("SELECT COUNT(*) FROM StationConfig WHERE AuthToken IS NULL AND LicenseKey IN ('LK0', 'LK1', 'LK3')"), [Is].EqualTo(3))
+    End Sub
+
+    <Test>
+    Public Sub AStationAddedThroughModStationHasACreationDateAndIsListedByTheEditorAndTheCore()
+        Assert.That(modStation.AddStation(CareTRACKDbConnection, FromTheDialog("Delta", "new")))
+        Assert.That(CDate(SqlStandIn.Scalar("SELECT CreationDate FROM StationConfig WHERE Name = 'Delta'")), [Is].EqualTo(Date.Now).Within(TimeSpan.FromMinutes(1)))
+        Assert.That(SqlStandIn.Scalar("SELECT AuthTimestamp FROM StationConfig WHERE Name = 'Delta'"), [Is].EqualTo(DBNull.Value))
+        Assert.That(modStation.GetStations(CareTRACKDbConnection).Select(Function(s) s.Name), Has.Member("Delta"))
+        SqlStandIn.PointTheCoreAtIt(GetType(CabineTRACK_Core.DBManager).Assembly)
+        ' On another thread: the Core's connections enlist in an ambient transaction that Mono's WCF may leave on this one.
+        Dim core = Threading.Tasks.Task.Run(Function() New CabineTRACK_Core.DBManager().GetStationList()).Result
+        Assert.That(core.Select(Function(s) s.Name), [Is].EquivalentTo({"Alpha", "Beta", "Gamma", "Delta"}))
     End Sub
 
 End Class
