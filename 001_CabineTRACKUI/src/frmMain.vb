@@ -314,14 +314,7 @@ Public Class frmMain
     ''' </summary>
     Private Sub CloseServiceMonitor()
 
-        If m_CabineTRACKCoreClient IsNot Nothing Then
-
-            RemoveHandler m_CabineTRACKCoreClient.StationEvent, AddressOf m_CabineTRACKClientService_StationEventInvoke
-            RemoveHandler m_CabineTRACKCoreClient.DatabaseStateChanged, AddressOf m_CabineTRACKClientService_DatabaseStateChangedInvoke
-            m_CabineTRACKCoreClient.Close()
-            m_CabineTRACKCoreClient = Nothing
-
-        End If
+        CloseCoreClient()
 
         If m_CabineTRACKCoreServiceMonitor IsNot Nothing Then
             m_CabineTRACKCoreServiceMonitor.Stop()
@@ -334,6 +327,19 @@ Public Class frmMain
         End If
 
         Application.DoEvents()
+
+    End Sub
+
+    Private Sub CloseCoreClient()
+
+        If m_CabineTRACKCoreClient IsNot Nothing Then
+
+            RemoveHandler m_CabineTRACKCoreClient.StationEvent, AddressOf m_CabineTRACKClientService_StationEventInvoke
+            RemoveHandler m_CabineTRACKCoreClient.DatabaseStateChanged, AddressOf m_CabineTRACKClientService_DatabaseStateChangedInvoke
+            m_CabineTRACKCoreClient.Close()
+            m_CabineTRACKCoreClient = Nothing
+
+        End If
 
     End Sub
 
@@ -365,6 +371,8 @@ Public Class frmMain
 
                         StatusBarTextSetState(Me.HostServiceStatus, COMMON_TEXT.CABINETRACK_CORE, True)
 
+                        ' The client of a Core that has restarted is closed, so that it is replaced, not kept.
+                        CloseCoreClient()
                         m_CabineTRACKCoreClient = New CabineTRACKCoreLibrary.CabineTRACKCoreClient()
 
                         ' Update database information to the UI...

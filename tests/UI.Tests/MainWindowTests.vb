@@ -95,6 +95,12 @@ Public Class MainWindowTests
         Return frm.StationStatusGrid.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) CStr(r.Cells(0).Value) = name)
     End Function
 
+    ''' <summary>The UI's open connections to the test Core.</summary>
+    Private Shared Function CoreConnections() As Integer
+        Dim connections = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+        Return connections.Count(Function(c) c.RemoteEndPoint.Port = 18731 AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
     <Test>
     Public Sub TheGridShowsTheCoresStationsInTheSavedOrderAndFollowsItsEvents()
         Dim service As New TestCoreService
@@ -121,6 +127,9 @@ Public Class MainWindowTests
             Assert.That(service.Reloads, [Is].EqualTo(1))
             Report(frm, ServiceControllerStatus.Stopped)
             Assert.That({frm.HostServiceStatus.Text, frm.SqlDatabaseStatus.Text}, [Is].EqualTo({"CabineTRACK Core: Stopped", "SQL: Down"}))
+            ' The Core running again: its new client replaces the old one.
+            Report(frm, ServiceControllerStatus.Running)
+            Assert.That(CoreConnections(), [Is].EqualTo(1))
         Finally
             frm.Close()
             host.Close()
@@ -183,8 +192,7 @@ Public Class MainWindowTests
             Threading.Thread.Sleep(300)
             Application.DoEvents()
             Assert.That(frm.StationStatusGrid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value)), [Is].EquivalentTo({"A", "B", "C"}))
-            Dim connections = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
-            Assert.That(connections.Count(Function(c) c.RemoteEndPoint.Port = 18731 AndAlso c.State = Net.NetworkInformation.TcpState.Established), [Is].EqualTo(1))
+            Assert.That(CoreConnections(), [Is].EqualTo(1))
         Finally
             CabineTRACK_UI.My.Settings.DbLoginPassword = "cabinetrack"
             frm.Close()
