@@ -178,6 +178,7 @@ Public Class MainWindowTests
             ' The failed connection loads the service monitor again, which reports the Core running.
             SaveOptions(frm, "wrong")
             Assert.That(CareTRACKDbConnection.ConnectToDatabase(), [Is].False)
+            Assert.That(CoreConnections(), [Is].EqualTo(0))
             Report(frm, ServiceControllerStatus.Running)
             SaveOptions(frm, "cabinetrack")
             Assert.That(CareTRACKDbConnection.ConnectToDatabase())
