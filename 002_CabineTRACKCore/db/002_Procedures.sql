@@ -1,6 +1,6 @@
 -- CabineTRACK database: stored procedures (T-SQL, batches split by GO).
--- The four cabinetrack station writers and spPostCountWrite do their work under SET NOCOUNT ON and end with one
--- counted statement that logs a failure to tLog: it touches no row on success, so the caller's ExecuteNonQuery() = 0.
+-- The four cabinetrack station writers do their work under SET NOCOUNT ON and end with one counted statement that
+-- logs a failure to tLog: it touches no row on success, so the caller's ExecuteNonQuery() = 0.
 
 -- The station that holds this token.
 CREATE PROCEDURE dbo.CabineTRACK_GetSetting
@@ -193,16 +193,12 @@ CREATE PROCEDURE dbo.spPostCountWrite
     @ConsolidateByTagFlag bit
 AS
 BEGIN
-    SET NOCOUNT ON;
+    -- The station's one post count row is counted, updated or added, so the caller's ExecuteNonQuery() > 0.
     UPDATE dbo.tPostCount SET PostCount = PostCount + 1, ConsolidateByBIN = @ConsolidateByBIN, ConsolidateBinSequence = @ConsolidateBinSequence,
             ConsolidateBySku = @ConsolidateBySku, ConsolidateByLot = @ConsolidateByLot, ConsolidateByTagFlag = @ConsolidateByTagFlag, LastPost = GETDATE()
         WHERE StationRef = @StationRef;
     INSERT INTO dbo.tPostCount (StationRef, ConsolidateByBIN, ConsolidateBinSequence, ConsolidateBySku, ConsolidateByLot, ConsolidateByTagFlag, PostCount, LastPost)
         SELECT @StationRef, @ConsolidateByBIN, @ConsolidateBinSequence, @ConsolidateBySku, @ConsolidateByLot, @ConsolidateByTagFlag, 1, GETDATE()
-        WHERE NOT EXISTS (SELECT 1 FROM dbo.tPostCount WHERE StationRef = @StationRef);
-    SET NOCOUNT OFF;
-    INSERT INTO dbo.tLog (Timestamp, Level, Message)
-        SELECT GETDATE(), 2, N'spPostCountWrite: the post was not counted'
         WHERE NOT EXISTS (SELECT 1 FROM dbo.tPostCount WHERE StationRef = @StationRef);
 END
 GO

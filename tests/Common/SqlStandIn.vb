@@ -22,12 +22,12 @@ Public Module SqlStandIn
 
     ''' <summary>
     ''' Points the Core's SQL settings at the stand-in. Mono reads application settings from the entry program's
-    ''' config (the test runner's), so the Core's own are set here.
+    ''' config (the test runner's), so the Core's own are set here; another password makes its logins fail.
     ''' </summary>
-    Public Sub PointTheCoreAtIt(core As Reflection.Assembly)
+    Public Sub PointTheCoreAtIt(core As Reflection.Assembly, Optional password As String = Nothing)
         Dim settings = CType(core.GetType("My.MySettings").GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
         Dim builder As New SqlClient.SqlConnectionStringBuilder(ConnectionString)
-        settings("SQLDataSource") = builder.DataSource : settings("SQLIntegratedSecurity") = False : settings("SQLUser") = builder.UserID : settings("SQLPassword") = builder.Password
+        settings("SQLDataSource") = builder.DataSource : settings("SQLIntegratedSecurity") = False : settings("SQLUser") = builder.UserID : settings("SQLPassword") = If(password, builder.Password)
     End Sub
 
     Public Sub StopServer()

@@ -141,8 +141,10 @@ Public Class CoreServiceTests
         Reload(EventType.StationAdded, "Before")
         SqlStandIn.Exec("UPDATE StationConfig SET Name = 'After' WHERE IPAddress = '10.6.0.5'")
         Reload(EventType.StationUpdated, "After")
+        Threading.Thread.Sleep(500)
         Assert.That(Names(), Has.Member("After").And.No.Member("Before"))
-        Assert.That(Heard(EventType.StationAdded, "After"), [Is].EqualTo(0))
+        ' The changed station is announced once, and an unchanged one not at all.
+        Assert.That({Heard(EventType.StationUpdated, "After"), Heard(EventType.StationAdded, "After"), Heard(EventType.StationUpdated, "Press 2")}, [Is].EqualTo({1, 0, 0}))
     End Sub
 
     <Test, Order(1)>
@@ -179,8 +181,11 @@ Public Class CoreServiceTests
         CType(gone, ICommunicationObject).Abort()
         Threading.Thread.Sleep(500)
         Dim before = LogEntries("stale service callback")
+        Dim change = "UPDATE StationConfig SET StationNumber = StationNumber + 1 WHERE Name = 'Press 1'"
+        SqlStandIn.Exec(change)
         Reload(EventType.StationUpdated, "Press 1")
         Assert.That(LogEntries("stale service callback"), [Is].EqualTo(before + 1))
+        SqlStandIn.Exec(change)
         Reload(EventType.StationUpdated, "Press 1")
         Assert.That(LogEntries("stale service callback"), [Is].EqualTo(before + 1))
     End Sub

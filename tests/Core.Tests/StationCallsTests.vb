@@ -204,4 +204,20 @@ Public Class StationCallsTests
         Assert.That(reply.ErrCode, [Is].EqualTo(ErrorCode.DltError))
         Assert.That(Count("tPostCount") + Count("tInterfaceBarcode"), [Is].EqualTo(0))
     End Sub
+
+    <Test>
+    Public Sub LogTagObservation_ADatabaseLostBeforeTheWritePhaseGivesItsErrorReply()
+        ' The observation is read and accepted, then the database refuses the write phase's login.
+        Dim handler As CoreData.ClientTransactionReceivedDelegate = Sub(m, t) SqlStandIn.PointTheCoreAtIt(GetType(CoreData).Assembly, "wrong")
+        AddHandler CoreData.ClientTransactionReceived, handler
+        Try
+            For Each type In {TagObservationType.Exit, TagObservationType.Enter}
+                Assert.That(Svc.LogTagObservation(Token, Observation("TID1", type, Scanned.AddHours(1))).ErrCode, [Is].EqualTo(ErrorCode.DBIsNothing), type.ToString())
+            Next
+        Finally
+            RemoveHandler CoreData.ClientTransactionReceived, handler
+            SqlStandIn.PointTheCoreAtIt(GetType(CoreData).Assembly)
+        End Try
+        Assert.That(Count("tPostCount"), [Is].EqualTo(0))
+    End Sub
 End Class

@@ -119,8 +119,11 @@ Public Class StationEditorTests
         Assert.That(SqlStandIn.Scalar("SELECT AuthTimestamp FROM StationConfig WHERE Name = 'Delta'"), [Is].EqualTo(DBNull.Value))
         Assert.That(modStation.GetStations(CareTRACKDbConnection).Select(Function(s) s.Name), Has.Member("Delta"))
         SqlStandIn.PointTheCoreAtIt(GetType(CabineTRACK_Core.DBManager).Assembly)
-        ' On another thread: the Core's connections enlist in an ambient transaction that Mono's WCF may leave on this one.
-        Dim core = Threading.Tasks.Task.Run(Function() New CabineTRACK_Core.DBManager().GetStationList()).Result
+        ' On a new thread: the Core's connections enlist in an ambient transaction that Mono's WCF may leave on this
+        ' one, or on a pool thread that opened a test Core.
+        Dim core As List(Of StationMaster) = Nothing
+        Dim reader As New Threading.Thread(Sub() core = New CabineTRACK_Core.DBManager().GetStationList())
+        reader.Start() : reader.Join()
         Assert.That(core.Select(Function(s) s.Name), [Is].EquivalentTo({"Alpha", "Beta", "Gamma", "Delta"}))
     End Sub
 

@@ -158,6 +158,7 @@ Partial Public Class CabineTRACKData
                                 End Try
                             End If
                         Else
+                            bVerifyRecordFeedback = False
                             LogTagObs_ReturnCode = New RenleTro.CabineTRACK.Omega.AuthenticationReply(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.DBIsNothing, CCL_Properties.Resources.Database_is_empty)
                         End If
                     Finally
@@ -229,6 +230,7 @@ Partial Public Class CabineTRACKData
                                 End Try
                             End If
                         Else
+                            bVerifyRecordFeedback = False
                             LogTagObs_ReturnCode = New RenleTro.CabineTRACK.Omega.AuthenticationReply(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.DBIsNothing, CCL_Properties.Resources.Database_is_empty)
                         End If
                     Finally
@@ -261,8 +263,9 @@ Partial Public Class CabineTRACKData
             If bVerifyRecordFeedback = True Then
                 ' On success the reply carries the station's token and number.
                 LogTagObs_ReturnCode = New RenleTro.CabineTRACK.Omega.AuthenticationReply(tStationMaster.AuthToken, tStationMaster.StationNumber)
-            Else
-                ' Reached when any SQL step, the commit or the rollback path cleared the flag.
+            ElseIf LogTagObs_ReturnCode.StatusCode = CInt(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.Success) Then
+                ' Reached when any SQL step, the commit or the rollback path cleared the flag; a
+                ' connection that could not be opened keeps its own error reply.
                 LogTagObs_ReturnCode = New RenleTro.CabineTRACK.Omega.AuthenticationReply(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.DltError, "Tag import unsuccessful.")
             End If
         End If

@@ -53,7 +53,7 @@ Partial Public Class CabineTRACKData
             '*******************************
             ' * Invoke stored procedure
             '*******************************
-            bAns = (cmd.ExecuteNonQuery() = 0)
+            bAns = (cmd.ExecuteNonQuery() > 0)
 
         Catch ex As Exception
             Logger.Warn("Handled exception, aborting transaction.", ex)

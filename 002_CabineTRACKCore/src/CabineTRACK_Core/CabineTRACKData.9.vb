@@ -138,7 +138,7 @@ Partial Public Class CabineTRACKData
                                                "",
                                                "",
                                                DRcd.Bar_Code2,
-                                               DRcd.tag_id)
+                                               TOb.SerializedTID)
             End If
             CT_Log(LogLevel.Error, pSql_Error_MSG)
         End If

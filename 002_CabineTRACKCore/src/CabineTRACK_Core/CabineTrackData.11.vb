@@ -9,10 +9,10 @@ Partial Public Class CabineTRACKData
 #Region " Methods "
     ''' <summary>
     ''' Inserts one daily record and returns whether it counts as saved. When the connection is not
-    ''' open, nothing is attempted and True is returned.
+    ''' open, nothing is attempted, False is returned and the record is handed on as failed.
     ''' </summary>
     Private Function SaveDailyRecord(ByVal connection As System.Data.Odbc.OdbcConnection, ByVal record As RenleTro.CabineTRACK.Omega.DailyRecord) As Boolean
-        Dim SuccessReal As Boolean = True
+        Dim SuccessReal As Boolean = False
         Dim sqlStatement As String = ""
         If connection.State = ConnectionState.Open Then
             Try
@@ -67,19 +67,20 @@ Partial Public Class CabineTRACKData
                     If (command IsNot Nothing) Then command.Dispose()
                 End Try
             Catch ex As OdbcException
-                ' SuccessReal keeps its starting value of True here, so an ODBC error is logged
-                ' but does not reach the fallback below.
+                ' SuccessReal keeps its starting value of False here, so an ODBC error is logged
+                ' and reaches the fallback below.
                 logger.Log(LogLevel.Info, "Error in sqlAddDailyRecord:{0}", ex)
-                Diagnostics.Debugger.Break()
+                If Diagnostics.Debugger.IsAttached Then Diagnostics.Debugger.Break()
             Catch ex As Exception
                 logger.Log(LogLevel.Info, "Error in sqlAddDailyRecord:{0}", ex)
-                ' Other exceptions are also left as saved, so the fallback below does not run for
-                ' them either.
-                SuccessReal = True
-                Diagnostics.Debugger.Break()
+                ' Other exceptions are also left as unsaved, so the fallback below runs for them
+                ' too.
+                SuccessReal = False
+                If Diagnostics.Debugger.IsAttached Then Diagnostics.Debugger.Break()
             End Try
         End If
-        ' This is reached only when the insert ran and reported a row count other than 1.
+        ' Reached when the connection was not open, the insert failed, or it reported a row count
+        ' other than 1.
         If Not SuccessReal Then
             If String.IsNullOrEmpty(sqlStatement) Then
                 ' The order must match the {0} to {34} placeholders in the format below: 35

@@ -203,10 +203,10 @@ Public Class DBManager
                 Dim DirectoryInfo As DirectoryInfo = Directory.CreateDirectory(LogDirectory)
             End If
 
-            ' Hour uses "hh", a 12-hour clock, so entries at 02:25 and 14:25 on the same day both
-            ' land in "<Prefix>_<date>_02_00_00_00.log". Minutes and seconds are fixed at 00_00
-            ' and a literal "00" is appended, giving one file per hour slot.
-            Dim LogFileName As String = Path.Combine(LogDirectory, String.Format("{0}_{1}_{2}.log", Prefix, Now.ToString("yyyy_MM_dd_hh_00_00"), "00"))
+            ' Hour uses "HH", a 24-hour clock, so entries at 02:25 and 14:25 on the same day land in
+            ' "<Prefix>_<date>_02_00_00_00.log" and "<Prefix>_<date>_14_00_00_00.log". Minutes and
+            ' seconds are fixed at 00_00 and a literal "00" is appended, giving one file per hour.
+            Dim LogFileName As String = Path.Combine(LogDirectory, String.Format("{0}_{1}_{2}.log", Prefix, Now.ToString("yyyy_MM_dd_HH_00_00"), "00"))
             ' Append mode. The file is opened and closed for every line, so each write is flushed
             ' and a later line never depends on an earlier handle.
             Using sw As StreamWriter = New StreamWriter(LogFileName, True, System.Text.Encoding.UTF8)

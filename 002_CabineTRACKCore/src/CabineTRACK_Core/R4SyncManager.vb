@@ -253,8 +253,8 @@ Namespace CabineTRACK_Core
 
 #Region "Database Functionality"
         ''' <summary>
-        ''' The events are shared by the type. Both handlers only set mStopEvent, which wakes the
-        ''' worker loop.
+        ''' The events are shared by the type, so ShutdownManager removes the handlers again. Both
+        ''' handlers only set mStopEvent, which wakes the worker loop.
         ''' </summary>
         Protected Sub InitManager()
             DbManager = CabineTRACKData.GetInstance()
@@ -273,6 +273,8 @@ Namespace CabineTRACK_Core
         Protected Sub ShutdownManager()
 
             Log(LogLevel.Info, "CIP Stop Monitor Closing our DB connections before shutdown.")
+            RemoveHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf shCIPOdbc_OnConnectionStateChanged
+            RemoveHandler CabineTRACKData.R4SyncTransactionLogged, AddressOf shCIPResultsThread_Stopped
             ' ThreadMain uses DbManager on every pass, so the thread must be stopped before this
             ' runs.
             DbManager = Nothing

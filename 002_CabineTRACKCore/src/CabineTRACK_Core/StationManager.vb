@@ -141,6 +141,7 @@ Public Class StationManager
         RemoveHandler CoreClient.ClientConnectionChange, AddressOf OnClientConnectionChange
         RemoveHandler CoreClient.ClientStationNumberChange, AddressOf OnClientStationNumberChange
         RemoveHandler CoreClient.UnAuthorizedClientConnect, AddressOf OnUnAuthorizedClientConnect
+        If Me.mCheckForIdleStationsTimer IsNot Nothing Then Me.mCheckForIdleStationsTimer.Dispose()
         Me.CloseAllStations()  ' Close all existing stations
         Me.RemoveAllStations()
         cLogger.Log(LogLevel.ALERT, "Core Station Manager exiting......")
@@ -159,12 +160,14 @@ Public Class StationManager
             Dim StnMasters As List(Of StationMaster) = mDBMgr.GetStationList
             If StnMasters.Count > 0 Then
                 ' Add the stations
-                Me.mStnInfoList = New List(Of StationInfo)
-                For Each Stn As StationMaster In StnMasters
-                    Dim StnInfo As New StationInfo(Stn)
-                    Me.mStnInfoList.Add(StnInfo)
-                    RaiseEvent StationAdded(StnInfo)
-                Next
+                SyncLock Me.mStnInfoList
+                    Me.mStnInfoList.Clear()
+                    For Each Stn As StationMaster In StnMasters
+                        Dim StnInfo As New StationInfo(Stn)
+                        Me.mStnInfoList.Add(StnInfo)
+                        RaiseEvent StationAdded(StnInfo)
+                    Next
+                End SyncLock
                 InitializeAllStations = True
                 Exit Function
             End If
@@ -204,7 +207,6 @@ Public Class StationManager
                                 Stn.StnMaster.StationNumber = T.StationNumber
                                 RaiseEvent StationModified(Stn)
                             End If
-                            RaiseEvent StationModified(Stn)
                             Found = True
                             Exit For
                         End If
