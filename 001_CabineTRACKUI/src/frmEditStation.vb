@@ -78,6 +78,7 @@ Public Class frmEditStation
             TmpStn = c_StnMaster
         End If
 
+        SerialNumberBox.Text = TmpStn.SerialNumber
         ValidateControlValue.AddRegexRule(c_Validator, StationNameBox, TmpStn.Name, NameRegex, False)
         ValidateControlValue.AddRegexWithCustomRule(c_Validator, ActivationKeyBox, TmpStn.ActivationKey, AddressOf ValidateActivationKey, False)
         ValidateControlValue.AddRegexRule(c_Validator, LicenseKeyBox, TmpStn.LicenseKey, LicenseKeyRegex, False)
@@ -180,9 +181,8 @@ Public Class frmEditStation
             If StationName = station.Name Then
                 Continue For
             End If
-            ' Unlike the key checks below, there is no empty guard here. An empty serial matches
-            ' any other station whose serial is also empty.
-            If serialNumber = station.SerialNumber Then
+            ' As with the key checks below, an empty serial (a new station's) matches no other.
+            If Not String.IsNullOrEmpty(serialNumber) AndAlso serialNumber = station.SerialNumber Then
 
                 Dim msgError As String = String.Format(FrmDataDialogues.StationSerialNumberAlreadyExistsToken, StationName)
                 MessageBox.Show(msgError, FrmDataDialogues.ErrorToken, MessageBoxButtons.OK, MessageBoxIcon.Warning)

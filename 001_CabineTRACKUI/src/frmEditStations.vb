@@ -284,6 +284,7 @@ Public Class frmEditStations
                 stn = dialog.StnMaster
                 If modStation.UpdateStation(Me.mDBManager, stn) Then
                     itm.SubItems(0).Text = stn.Name
+                    itm.Tag = stn
                     ' Resets colour and font to the list defaults once the update has succeeded.
                     itm.ForeColor = SystemColors.WindowText
                     itm.BackColor = SystemColors.Window

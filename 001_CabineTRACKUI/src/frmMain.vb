@@ -427,7 +427,7 @@ Public Class frmMain
 
         If e.ColumnIndex = 2 Then
 
-            Dim strIPAddress As String = CStr(StationStatusGrid.CurrentCell.Value)
+            Dim strIPAddress As String = Convert.ToString(StationStatusGrid.CurrentCell.Value)
 
             If Regex.IsMatch(strIPAddress, "^" & IP_ADDRESS_PATTERN_CONST & "$") Then
                 Process.Start("iexplore.exe", strIPAddress & "/")

@@ -11,14 +11,13 @@ Public Module modStation
     End Function
 
     ''' <summary>
-    ''' The editor's station carries its name and keys only: the rest is taken from the stored row of
-    ''' that name, so that the update changes that row alone and keeps its number, address and token.
+    ''' The editor's station carries its name, serial and keys only: the rest is taken from the stored
+    ''' row of that name, so that the update changes that row alone and keeps its number, address and token.
     ''' </summary>
     Public Function UpdateStation(ByVal db As DBManager, ByVal stn As StationMaster) As Boolean
         Dim stored As StationMaster = db.GetStationList().Find(Function(s) s.Name = stn.Name)
         If stored Is Nothing Then Return False
         stn.StationNumber = stored.StationNumber
-        stn.SerialNumber = stored.SerialNumber
         stn.IPAddress = stored.IPAddress
         stn.CreationDate = stored.CreationDate
         ' The list reads a NULL token as "", which is written back as NULL.

@@ -208,11 +208,17 @@ Public Class MainWindowTests
         ' The browser stand-in is copied beside the tests; Mono looks for it in the working folder.
         IO.Directory.SetCurrentDirectory(TestContext.CurrentContext.TestDirectory)
         Dim frm = ShowMain()
+        Dim doubleClick = Sub(index As Integer)
+                              frm.StationStatusGrid.CurrentCell = frm.StationStatusGrid.Rows(index).Cells(2)
+                              GetType(frmMain).GetMethod("dataGridViewStationStatus_CellDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).
+                                  Invoke(frm, {frm.StationStatusGrid, New DataGridViewCellEventArgs(2, index)})
+                          End Sub
         Try
             frm.StationStatusGrid.Rows.Add("A", "SN-A", "10.0.0.9")
-            frm.StationStatusGrid.CurrentCell = frm.StationStatusGrid.Rows(0).Cells(2)
-            GetType(frmMain).GetMethod("dataGridViewStationStatus_CellDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).
-                Invoke(frm, {frm.StationStatusGrid, New DataGridViewCellEventArgs(2, 0)})
+            ' A row with no address opens nothing.
+            frm.StationStatusGrid.Rows.Add("B", "SN-B")
+            doubleClick(1)
+            doubleClick(0)
             WaitFor(Function() IO.File.Exists(log))
             Assert.That(IO.File.ReadAllText(log).Trim(), [Is].EqualTo("10.0.0.9/"))
         Finally

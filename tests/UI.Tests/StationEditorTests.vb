@@ -76,7 +76,7 @@ Public Class StationEditorTests
             dlg.Show()
             Application.DoEvents()
             Assert.That(dlg.Text, [Is].EqualTo("Edit Station Details"))
-            Assert.That({dlg.StationNameBox.Text, dlg.LicenseKeyBox.Text, dlg.ActivationKeyBox.Text}, [Is].EqualTo({"Beta", "LK2", "AK2"}))
+            Assert.That({dlg.StationNameBox.Text, dlg.SerialNumberBox.Text, dlg.LicenseKeyBox.Text, dlg.ActivationKeyBox.Text}, [Is].EqualTo({"Beta", "SN2", "LK2", "AK2"}))
             Assert.That(dlg.StationNameBox.Enabled, [Is].False)
             dlg.ActivationKeyBox.Text = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Beta|LK2"))
             Assert.That(dlg.OkButton.Enabled, [Is].False)
@@ -94,9 +94,9 @@ Public Class StationEditorTests
         Assert.That(validator.IsValid, [Is].False)
     End Sub
 
-    ''' <summary>What frmEditStation's AssignData builds: the name, the serial box's text and the two keys.</summary>
-    Private Shared Function FromTheDialog(name As String, key As String) As StationMaster
-        Return New StationMaster With {.Name = name, .SerialNumber = "", .ActivationKey = "AK-" & key, .LicenseKey = "LK-" & key}
+    ''' <summary>What frmEditStation's AssignData builds: the name, the serial box's text (the stored serial) and the two keys.</summary>
+    Private Shared Function FromTheDialog(name As String, serial As String, key As String) As StationMaster
+        Return New StationMaster With {.Name = name, .SerialNumber = serial, .ActivationKey = "AK-" & key, .LicenseKey = "LK-" & key}
     End Function
 
     <Test>
@@ -104,7 +104,7 @@ Public Class StationEditorTests
         ' A token with no token time: the update writes that unset time back as NULL.
         SqlStandIn.Exec("UPDATE StationConfig SET AuthToken = 'token-2' WHERE Name = 'Beta'")
         SqlStandIn.Exec("INSERT INTO StationConfig (Name, SerialNumber, ActivationKey, LicenseKey, CreationDate) VALUES ('New', '', 'AK0', 'LK0', @p0)", Date.Today)
-        Dim stn = FromTheDialog("Beta", "edited")
+        Dim stn = FromTheDialog("Beta", "SN2", "edited")
         Assert.That(modStation.UpdateStation(CareTRACKDbConnection, stn))
         ' The editor's list shows what the object now holds.
         Assert.That({stn.SerialNumber, stn.IPAddress, CStr(stn.StationNumber)}, [Is].EqualTo({"SN2", "10.0.0.2", "2"}))
@@ -114,7 +114,7 @@ Public Class StationEditorTests
 
     <Test>
     Public Sub AStationAddedThroughModStationHasACreationDateAndIsListedByTheEditorAndTheCore()
-        Assert.That(modStation.AddStation(CareTRACKDbConnection, FromTheDialog("Delta", "new")))
+        Assert.That(modStation.AddStation(CareTRACKDbConnection, FromTheDialog("Delta", "", "new")))
         Assert.That(CDate(SqlStandIn.Scalar("SELECT CreationDate FROM StationConfig WHERE Name = 'Delta'")), [Is].EqualTo(Date.Now).Within(TimeSpan.FromMinutes(1)))
         Assert.That(SqlStandIn.Scalar("SELECT AuthTimestamp FROM StationConfig WHERE Name = 'Delta'"), [Is].EqualTo(DBNull.Value))
         Assert.That(modStation.GetStations(CareTRACKDbConnection).Select(Function(s) s.Name), Has.Member("Delta"))
