@@ -1,4 +1,4 @@
-' The named strings of the legacy readings (CabineTRACKData.10.vb): ODBC statement texts with positional markers,
+' The named strings of the legacy readings (CabineTRACKData.ScanRecords.vb): ODBC statement texts with positional markers,
 ' the parameter names in marker order, and the log texts.
 Namespace My.Resources
     Friend Module LegacyReadings
