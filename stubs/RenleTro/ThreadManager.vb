@@ -1,5 +1,5 @@
 ' Stand-in for RenleTro.Threading.ThreadManager (an outside library that no registry serves): the base of
-' the Core's manager threads. Start (or Init) runs ThreadMain on its own thread; one manual-reset event is
+' the Core's manager threads. Start runs ThreadMain on its own thread; one manual-reset event is
 ' the stop request under the three names the managers wait on; an exception escaping ThreadMain is logged
 ' and the process lives on.
 Imports System.Threading
@@ -39,10 +39,6 @@ Namespace RenleTro.Threading
             End SyncLock
             mThread = New Thread(AddressOf Run) With {.Name = Name, .IsBackground = True}
             mThread.Start()
-        End Sub
-
-        Public Sub Init()
-            Start()
         End Sub
 
         Private Sub Run()

@@ -53,7 +53,7 @@ Public Class StubTests
     Public Sub ExceptionEscapingThreadMainIsLogged()
         LogToEventLog()
         Dim w As New Worker With {.Failure = New InvalidOperationException("worker failed " & Guid.NewGuid().ToString())}
-        w.Init()
+        w.Start()
         Assert.That(w.Stop(5000), [Is].True)
         Assert.That(Logged(w.Failure.Message), [Is].True)
     End Sub

@@ -1,8 +1,6 @@
 Imports System.ServiceModel
 Imports RenleTro
 Imports RenleTro.Logger
-Imports RenleTro.Serial
-Imports RenleTro.CabineTRACK.Omega.Runtime
 Imports CabineTRACKCoreLibrary
 
 Namespace Global.CabineTRACK_Core
@@ -90,8 +88,8 @@ Public Class SvcMain
         mDataHost = New ServiceHost(GetType(CabineTRACKData))
         mDataHost.Open()
 
-        ' Both hosts are already open at this point, so calls can arrive before Init has run.
-        mSysMgr.Init()
+        ' Both hosts are already open at this point, so calls can arrive before Start has run.
+        mSysMgr.Start()
 
     End Sub
 
