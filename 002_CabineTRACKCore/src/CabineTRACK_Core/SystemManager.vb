@@ -2,7 +2,6 @@ Imports System.Threading
 Imports RenleTro
 Imports RenleTro.Logger
 Imports CabineTRACKCoreLibrary
-Imports CabineTRACK_Core.Logger
 Imports CabineTRACK_Core.Locale
 
 
@@ -100,13 +99,12 @@ Public Class SystemManager
         ' Create a new list of wait object that will contain the threadmanager StopWaitHandle
         ' that may be pending from the event queue.
         Dim WaitList() As WaitHandle = New WaitHandle() {StopWaitHandle}
-        Dim HandleIndex As Integer
 
 
         ' The loop ends only once StopWaitHandle is signalled, since WaitAny blocks on a list
         ' holding just that handle. Shutdown runs after it.
         Do Until StopWaitHandle.WaitOne(5000, False)
-            HandleIndex = WaitHandle.WaitAny(WaitList)
+            WaitHandle.WaitAny(WaitList)
         Loop
 
         ShutdownManager()
@@ -157,9 +155,9 @@ Public Class SystemManager
 
         ' The record sync worker is stopped before the station manager is shut down and stopped.
         ' Each Stop waits up to 10000 ms.
-        Dim R4Shutdown As Boolean = mR4SyncMgr.Stop(10000)
+        mR4SyncMgr.Stop(10000)
         mStnMgr.Shutdown()
-        Dim StnShutdown As Boolean = mStnMgr.Stop(10000)
+        mStnMgr.Stop(10000)
     End Sub
 
 #End Region
@@ -190,14 +188,14 @@ Public Class SystemManager
     ''' <summary>
     ''' Listeners receive the same status object on every change.
     ''' </summary>
-    Private Sub OdbcConnectionStateChanged(ByVal IsConnected As Boolean, ByVal ConnectionStr As String)
-        mODBCStatus.Update(IsConnected, ConnectionStr)
+    Private Sub OdbcConnectionStateChanged(ByVal IsConnected As Boolean, ByVal ErrMsg As String)
+        mODBCStatus.Update(IsConnected, ErrMsg)
 
         RaiseEvent DatabaseConnectionStateChanged(mODBCStatus)
     End Sub
 
-    Private Sub SqlConnectionStateChanged(ByVal IsConnected As Boolean, ByVal ConnectionStr As String)
-        mSqlStatus.Update(IsConnected, ConnectionStr)
+    Private Sub SqlConnectionStateChanged(ByVal IsConnected As Boolean, ByVal ErrMsg As String)
+        mSqlStatus.Update(IsConnected, ErrMsg)
 
         RaiseEvent DatabaseConnectionStateChanged(mSqlStatus)
     End Sub
