@@ -1,6 +1,5 @@
 Imports CabineTRACKCoreLibrary
 Imports RenleTro.Logger
-Imports CoreClient = CabineTRACK_Core.CabineTRACKData
 
 Namespace CabineTRACK_Core
 Public Class StationManager
@@ -39,10 +38,8 @@ Public Class StationManager
     End Function
 
     Public Sub UpdateStationList()
-        Dim I As Boolean
-
         ' This only signals; the reload happens on the manager thread.
-        I = Me.mUpdateStationList.Set()
+        Me.mUpdateStationList.Set()
     End Sub
 
     Public Overrides ReadOnly Property Name As String
@@ -77,11 +74,11 @@ Public Class StationManager
         While Not Shutdown
             If Me.mUpdateStationList.WaitOne(0, False) Then
                 ' Explicit request to update the list of stations
-                Dim I As Boolean = Me.mUpdateStationList.Reset()
+                Me.mUpdateStationList.Reset()
                 Me.ResetAllStations()
             ElseIf Me.mCheckForIdleStationsEvent.WaitOne(0, False) Then
                 ' Check for Idle stations because it's been 'Check for Idle Stations Timeout' (45 second default)
-                Dim I As Boolean = Me.mCheckForIdleStationsEvent.Reset()
+                Me.mCheckForIdleStationsEvent.Reset()
                 Me.CheckForIdleStations()
             Else
                 ' Shutdown is checked only when no update or idle work is pending, so work that is
@@ -93,7 +90,7 @@ Public Class StationManager
                 ' There is no timeout. The thread sleeps until one of the three manual-reset
                 ' events is set, and the return value is not needed because the loop polls them
                 ' again.
-                Dim W As Integer = System.Threading.WaitHandle.WaitAny(waitHandles)
+                System.Threading.WaitHandle.WaitAny(waitHandles)
             End If
         End While
 
@@ -116,11 +113,11 @@ Public Class StationManager
             mDBMgr = Nothing
             InitManager = False
         Else
-            AddHandler CoreClient.ClientStatusUpdated, AddressOf OnClientStatusUpdated
-            AddHandler CoreClient.ClientTransactionReceived, AddressOf OnClientTransactionReceived
-            AddHandler CoreClient.ClientConnectionChange, AddressOf OnClientConnectionChange
-            AddHandler CoreClient.ClientStationNumberChange, AddressOf OnClientStationNumberChange
-            AddHandler CoreClient.UnAuthorizedClientConnect, AddressOf OnUnAuthorizedClientConnect
+            AddHandler CabineTRACKData.ClientStatusUpdated, AddressOf OnClientStatusUpdated
+            AddHandler CabineTRACKData.ClientTransactionReceived, AddressOf OnClientTransactionReceived
+            AddHandler CabineTRACKData.ClientConnectionChange, AddressOf OnClientConnectionChange
+            AddHandler CabineTRACKData.ClientStationNumberChange, AddressOf OnClientStationNumberChange
+            AddHandler CabineTRACKData.UnAuthorizedClientConnect, AddressOf OnUnAuthorizedClientConnect
 
             ' Setup a timer specifically to check for idle stations
             Me.mCheckForIdleStationsTimer = New System.Timers.Timer(cCheckForIdleStationsTimeout)
@@ -136,11 +133,11 @@ Public Class StationManager
         Me.mShutdownInProgress = True
         ' Client handlers are detached before the list is emptied, so client events no longer
         ' reach this manager once stations are removed.
-        RemoveHandler CoreClient.ClientStatusUpdated, AddressOf OnClientStatusUpdated
-        RemoveHandler CoreClient.ClientTransactionReceived, AddressOf OnClientTransactionReceived
-        RemoveHandler CoreClient.ClientConnectionChange, AddressOf OnClientConnectionChange
-        RemoveHandler CoreClient.ClientStationNumberChange, AddressOf OnClientStationNumberChange
-        RemoveHandler CoreClient.UnAuthorizedClientConnect, AddressOf OnUnAuthorizedClientConnect
+        RemoveHandler CabineTRACKData.ClientStatusUpdated, AddressOf OnClientStatusUpdated
+        RemoveHandler CabineTRACKData.ClientTransactionReceived, AddressOf OnClientTransactionReceived
+        RemoveHandler CabineTRACKData.ClientConnectionChange, AddressOf OnClientConnectionChange
+        RemoveHandler CabineTRACKData.ClientStationNumberChange, AddressOf OnClientStationNumberChange
+        RemoveHandler CabineTRACKData.UnAuthorizedClientConnect, AddressOf OnUnAuthorizedClientConnect
         If Me.mCheckForIdleStationsTimer IsNot Nothing Then Me.mCheckForIdleStationsTimer.Dispose()
         Me.CloseAllStations()  ' Close all existing stations
         Me.RemoveAllStations()
@@ -154,7 +151,7 @@ Public Class StationManager
 
         Try
 
-            Dim Connected As Boolean = mDBMgr.Connect()
+            mDBMgr.Connect()
 
             ' Get a list of all stations in the DB
             Dim StnMasters As List(Of StationMaster) = mDBMgr.GetStationList
@@ -365,7 +362,7 @@ Public Class StationManager
                         ' period equals this cutoff, so a station can stay quiet for just under 90
                         ' seconds before a check catches it.
                         If stnInfo.LastTxTime.CompareTo(cursorDate) <= 0 Then
-                            Dim SiteReadOK As Boolean = mDBMgr.SendReadSiteMaster(stnInfo.IPAddress)
+                            mDBMgr.SendReadSiteMaster(stnInfo.IPAddress)
                             ' Turn off the online flag and allow the main core manager to reconnect
                             Dim newStnStatus As StationStatus = New CabineTRACKCoreLibrary.StationStatus
                             ' The current status is copied and only IsOnLine is cleared, so the
@@ -486,7 +483,7 @@ Public Class StationManager
             StnInfo.ClearMsg(TxData)
             StnInfo.StnMaster = StnMaster
         Else
-            Dim I As Boolean = Me.mUpdateStationList.Set()
+            Me.mUpdateStationList.Set()
         End If
 
     End Sub
