@@ -13,7 +13,7 @@ Namespace CabineTRACK_Core
 #Region "Declarations"
         Private mStopEvent As System.Threading.ManualResetEvent = New System.Threading.ManualResetEvent(False)
 
-        Protected DbManager As CabineTRACKData
+        Protected mCabineTRACKData As CabineTRACKData
 #End Region
 
 #Region "Properties"
@@ -26,9 +26,6 @@ Namespace CabineTRACK_Core
 
 #Region "Events"
         Protected Overrides Sub ThreadMain()
-            Dim z As Boolean
-            Dim bz As Boolean
-            Dim nSignaled As Integer
             Dim nLastRcvd As Integer = -1
 
             Dim CurrentTransaction As CabineTRACKData.LookupCriteria = Nothing
@@ -42,7 +39,6 @@ Namespace CabineTRACK_Core
             ' Static locals in an instance method live as long as this instance. A later run of
             ' ThreadMain on the same manager does not repeat the connection check once it has
             ' succeeded.
-            Static zDateFound As DateTime = DateTime.MinValue
             Static bInitialized As Boolean = False
 
             InitManager()
@@ -59,9 +55,8 @@ Namespace CabineTRACK_Core
 
                         ' Cleared before the check so that an earlier signal does not cut short
                         ' the retry wait chosen below.
-                        z = mStopEvent.Reset()
-                        zDateFound = Now
-                        bInitialized = DbManager.CheckOdbcConnection()
+                        mStopEvent.Reset()
+                        bInitialized = mCabineTRACKData.CheckOdbcConnection()
                         ' Until the ODBC connection is confirmed, it is retried every 5 seconds.
                         ' Once confirmed, a zero timeout starts work on the next pass at once.
                         If bInitialized = False Then
@@ -72,7 +67,7 @@ Namespace CabineTRACK_Core
 
                     Else
 
-                        nLastRcvd = DbManager.CountRecords()
+                        nLastRcvd = mCabineTRACKData.CountRecords()
                         ' While records are queued, the wait is zero. The queue drains one
                         ' transaction per pass, and the stop check still runs between
                         ' transactions.
@@ -80,7 +75,7 @@ Namespace CabineTRACK_Core
 
                             nWaitTimeout = 0
 
-                            bz = DbManager.LoadTransaction(CurrentTransaction)
+                            mCabineTRACKData.LoadTransaction(CurrentTransaction)
 
                             If CurrentTransaction IsNot Nothing Then
                                 ' A transaction at 90 or more retries is not run again. It is
@@ -107,11 +102,11 @@ Namespace CabineTRACK_Core
                                     ' Written back after every attempt, whether it succeeded or
                                     ' failed. This keeps the retry count and the message in
                                     ' _clientAddress.
-                                    bz = DbManager.InsertTransaction(CurrentTransaction)
+                                    mCabineTRACKData.InsertTransaction(CurrentTransaction)
                                 Else
                                     CurrentTransaction._lastActivityAt = Now
                                     CurrentTransaction._isLoggedOn = False
-                                    bz = DbManager.InsertTransaction(CurrentTransaction)
+                                    mCabineTRACKData.InsertTransaction(CurrentTransaction)
                                 End If
                             End If
 
@@ -124,7 +119,7 @@ Namespace CabineTRACK_Core
 
                     End If
 
-                    nSignaled = System.Threading.WaitHandle.WaitAny(WaitPeriods, nWaitTimeout)
+                    System.Threading.WaitHandle.WaitAny(WaitPeriods, nWaitTimeout)
                 End If
 
             Loop Until bStop
@@ -143,15 +138,15 @@ Namespace CabineTRACK_Core
 
             SkipTransaction = False
 
-            If DbManager.TryLoadTransaction(CIPTransactionLogged, bC, sMessage, SkipTransaction) Then
+            If mCabineTRACKData.TryLoadTransaction(CIPTransactionLogged, bC, sMessage, SkipTransaction) Then
                 If bC Then
 
                     Dim dataRecord As CabineTRACKData.AuditRecord = Nothing
 
-                    ' The result is judged by whether dataRecord was filled, not by bFound.
-                    Dim bFound As Boolean = DbManager.TryGetRecord(CIPTransactionLogged, dataRecord)
+                    ' The result is judged by whether dataRecord was filled, not by what TryGetRecord returns.
+                    mCabineTRACKData.TryGetRecord(CIPTransactionLogged, dataRecord)
                     If dataRecord IsNot Nothing Then
-                        If DbManager.TryInsertRecord(dataRecord, sMessage, SkipTransaction) Then
+                        If mCabineTRACKData.TryInsertRecord(dataRecord, sMessage, SkipTransaction) Then
                             ' _lastActivityAt moves only on success. On failure the message goes
                             ' into _clientAddress instead.
                             CIPTransactionLogged._lastActivityAt = Now
@@ -182,9 +177,9 @@ Namespace CabineTRACK_Core
             dataRecord = Nothing
 
             ' A failed read and a missing record are reported with different messages.
-            If DbManager.TryGetRecord(CIPTransactionLogged, dataRecord) Then
+            If mCabineTRACKData.TryGetRecord(CIPTransactionLogged, dataRecord) Then
                 If dataRecord IsNot Nothing Then
-                    If DbManager.TryUpdateRecord(dataRecord, sMessage, SkipTransaction) Then
+                    If mCabineTRACKData.TryUpdateRecord(dataRecord, sMessage, SkipTransaction) Then
                         CIPTransactionLogged._lastActivityAt = Now
                     Else
                         CIPTransactionLogged._clientAddress = sMessage
@@ -208,9 +203,9 @@ Namespace CabineTRACK_Core
             dataRecord = Nothing
 
             ' A failed load and an empty record both give the same message.
-            If DbManager.TryLoadRecord(CIPTransactionLogged, dataRecord) Then
+            If mCabineTRACKData.TryLoadRecord(CIPTransactionLogged, dataRecord) Then
                 If dataRecord IsNot Nothing Then
-                    If DbManager.SaveRecord(dataRecord, sMessage, SkipTransaction) Then
+                    If mCabineTRACKData.SaveRecord(dataRecord, sMessage, SkipTransaction) Then
                         CIPTransactionLogged._lastActivityAt = Now
                     Else
                         CIPTransactionLogged._clientAddress = sMessage
@@ -233,9 +228,9 @@ Namespace CabineTRACK_Core
 
             dataRecord = Nothing
 
-            If DbManager.TryLoadRecord(CIPTransactionLogged, dataRecord) Then
+            If mCabineTRACKData.TryLoadRecord(CIPTransactionLogged, dataRecord) Then
                 If dataRecord IsNot Nothing Then
-                    If DbManager.TryExecuteTransaction(dataRecord, sMessage, SkipTransaction) Then
+                    If mCabineTRACKData.TryExecuteTransaction(dataRecord, sMessage, SkipTransaction) Then
                         CIPTransactionLogged._lastActivityAt = Now
                     Else
                         CIPTransactionLogged._clientAddress = sMessage
@@ -257,15 +252,15 @@ Namespace CabineTRACK_Core
         ''' handlers only set mStopEvent, which wakes the worker loop.
         ''' </summary>
         Protected Sub InitManager()
-            DbManager = CabineTRACKData.GetInstance()
+            mCabineTRACKData = CabineTRACKData.GetInstance()
 
-            DbManager.CheckSqlConnection()
+            mCabineTRACKData.CheckSqlConnection()
 
-            DbManager.CheckOdbcConnection()
+            mCabineTRACKData.CheckOdbcConnection()
 
-            AddHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf shCIPOdbc_OnConnectionStateChanged
+            AddHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf OnOdbcConnectionStateChanged
 
-            AddHandler CabineTRACKData.R4SyncTransactionLogged, AddressOf shCIPResultsThread_Stopped
+            AddHandler CabineTRACKData.R4SyncTransactionLogged, AddressOf OnTransactionLogged
             Log(LogLevel.Info, "CIP After CIP Transaction Change Handler Added.")
 
         End Sub
@@ -273,17 +268,17 @@ Namespace CabineTRACK_Core
         Protected Sub ShutdownManager()
 
             Log(LogLevel.Info, "CIP Stop Monitor Closing our DB connections before shutdown.")
-            RemoveHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf shCIPOdbc_OnConnectionStateChanged
-            RemoveHandler CabineTRACKData.R4SyncTransactionLogged, AddressOf shCIPResultsThread_Stopped
-            ' ThreadMain uses DbManager on every pass, so the thread must be stopped before this
+            RemoveHandler CabineTRACKData.OdbcConnectionStateChange, AddressOf OnOdbcConnectionStateChanged
+            RemoveHandler CabineTRACKData.R4SyncTransactionLogged, AddressOf OnTransactionLogged
+            ' ThreadMain uses mCabineTRACKData on every pass, so the thread must be stopped before this
             ' runs.
-            DbManager = Nothing
+            mCabineTRACKData = Nothing
 
         End Sub
 
         ' One of the DB Connections changed. We may need to do something
         ' Like re-establish a connection etc.
-        Private Sub shCIPOdbc_OnConnectionStateChanged(ConState As ConnectionState, sErrorMsg As String)
+        Private Sub OnOdbcConnectionStateChanged(ConState As ConnectionState, sErrorMsg As String)
 
             ' Any state other than Open wakes the loop so it re-evaluates without waiting out the
             ' timeout.
@@ -294,9 +289,9 @@ Namespace CabineTRACK_Core
 
         End Sub
 
-        Private Sub shCIPResultsThread_Stopped(ByVal oParam As Object)
+        Private Sub OnTransactionLogged(ByVal oParam As Object)
 
-            Dim bSet As Boolean = mStopEvent.Set()
+            mStopEvent.Set()
 
         End Sub
 
