@@ -25,37 +25,29 @@ Public Class CabineTRACKCoreService
     ''' One service instance serves every client, so this list holds the subscribers of all
     ''' sessions. Nothing stops the same channel from being added more than once.
     ''' </summary>
-    Private ReadOnly m_CallbackClients As IList(Of ICabineTRACKCoreServiceCallback) = New List(Of ICabineTRACKCoreServiceCallback)()
-
-    ''' <summary>
-    ''' The ScanManager object
-    ''' </summary>
-    ''' <remarks></remarks>
-    Private ReadOnly _ScanMgr As SystemManager
+    Private ReadOnly m_CallbackClients As List(Of ICabineTRACKCoreServiceCallback) = New List(Of ICabineTRACKCoreServiceCallback)()
 
 #End Region
 
 #Region "Constructor/Deconstructor"
 
-    Shared works As List(Of ICabineTRACKCoreServiceCallback) = New List(Of ICabineTRACKCoreServiceCallback)
+    Shared staleClients As List(Of ICabineTRACKCoreServiceCallback) = New List(Of ICabineTRACKCoreServiceCallback)
     ''' <summary>
-    ''' ScanMgr must not be Nothing because its events are hooked up at once, even though the other
-    ''' methods check _ScanMgr for Nothing.
+    ''' systemManager must not be Nothing because its events are hooked up at once, even though the other
+    ''' methods check mSystemManager for Nothing.
     ''' One instance serves every call concurrently (Single with Multiple), so anything reached
     ''' through SystemManager must cope with parallel callers.
     ''' </summary>
-    Public Sub New(ScanMgr As SystemManager)
-        MyBase.New(ScanMgr)
-
-        _ScanMgr = ScanMgr
+    Public Sub New(ByVal systemManager As SystemManager)
+        MyBase.New(systemManager)
 
         'Add Event handlers to allow us to call back to registered clients when changes happen in the core
-        AddHandler _ScanMgr.StationAdded, AddressOf OnStationAdded
-        AddHandler _ScanMgr.StationModified, AddressOf OnStationConfigurationUpdated
-        AddHandler _ScanMgr.StationRemoved, AddressOf OnStationStatusUpdated
-        AddHandler _ScanMgr.StationConnectionStatusChanged, AddressOf OnStationConnectionStatusChanged
-        AddHandler _ScanMgr.StationStatusChanged, AddressOf OnStationStatusChanged
-        AddHandler _ScanMgr.DatabaseConnectionStateChanged, AddressOf OnDatabaseConnectionStateChanged
+        AddHandler mSystemManager.StationAdded, AddressOf OnStationAdded
+        AddHandler mSystemManager.StationModified, AddressOf OnStationConfigurationUpdated
+        AddHandler mSystemManager.StationRemoved, AddressOf OnStationStatusUpdated
+        AddHandler mSystemManager.StationConnectionStatusChanged, AddressOf OnStationConnectionStatusChanged
+        AddHandler mSystemManager.StationStatusChanged, AddressOf OnStationStatusChanged
+        AddHandler mSystemManager.DatabaseConnectionStateChanged, AddressOf OnDatabaseConnectionStateChanged
 
     End Sub
 
@@ -102,9 +94,9 @@ Public Class CabineTRACKCoreService
         ' Callers receive Nothing, not an empty list, when there is no SystemManager.
         Dim Retval As List(Of StationInfo) = Nothing
 
-        If _ScanMgr IsNot Nothing Then
+        If mSystemManager IsNot Nothing Then
 
-            Retval = _ScanMgr.GetAllStations()
+            Retval = mSystemManager.GetAllStations()
 
         End If
 
@@ -117,8 +109,8 @@ Public Class CabineTRACKCoreService
     Public Function UpdateStationList() As Boolean Implements ICabineTRACKCoreService.UpdateStationList
         Dim Retval As Boolean = False
 
-        If _ScanMgr IsNot Nothing Then
-            _ScanMgr.UpdateStationList()
+        If mSystemManager IsNot Nothing Then
+            mSystemManager.UpdateStationList()
             Retval = True
         End If
 
@@ -126,8 +118,8 @@ Public Class CabineTRACKCoreService
     End Function
 
     Public Function GetDatabaseStatus() As List(Of DatabaseStatus) Implements ICabineTRACKCoreService.GetDatabaseStatus
-        If _ScanMgr IsNot Nothing Then
-            Return _ScanMgr.GetDatabaseStatus()
+        If mSystemManager IsNot Nothing Then
+            Return mSystemManager.GetDatabaseStatus()
         End If
         Return Nothing
     End Function
@@ -175,26 +167,26 @@ Public Class CabineTRACKCoreService
                         clnt.OnStationStatusChanged(stationInfo)
                 End Select
             Catch ce As Exception When TypeOf ce Is CommunicationException OrElse TypeOf ce Is ObjectDisposedException
-                works.Add(clnt)
+                staleClients.Add(clnt)
                 Logger.Instance.Log(Logger.LogLevel.Warning, String.Format("Found a stale service callback notifier - {0}/{1}", ce.Message, ce.StackTrace))
             End Try
 
         Next
 
         ' Clean up the list
-        If works.Count > 0 Then
+        If staleClients.Count > 0 Then
             ' Removal waits until after the loop because changing m_CallbackClients during its For
             ' Each would throw InvalidOperationException.
-            For Each stillWorks In works
+            For Each staleClient In staleClients
                 Try
                     ' Matched by reference: Equals on a callback channel would be sent to the client as a call.
-                    Dim isPresent As Boolean = CType(m_CallbackClients, List(Of ICabineTRACKCoreServiceCallback)).RemoveAll(Function(c) c Is stillWorks) > 0
+                    m_CallbackClients.RemoveAll(Function(c) c Is staleClient)
                 Catch exc As Exception
                 End Try
             Next
 
-            ' works is Shared, so it is cleared after each pass.
-            works.Clear()
+            ' staleClients is Shared, so it is cleared after each pass.
+            staleClients.Clear()
         End If
 
     End Sub
@@ -206,23 +198,23 @@ Public Class CabineTRACKCoreService
             Try
                 clnt.OnDatabaseConnectionStateChanged(dbConnStatus)
             Catch ce As Exception When TypeOf ce Is CommunicationException OrElse TypeOf ce Is ObjectDisposedException
-                works.Add(clnt)
+                staleClients.Add(clnt)
                 Logger.Instance.Log(Logger.LogLevel.Warning, String.Format("Found a stale service callback notifier - {0}/{1}", ce.Message, ce.StackTrace))
             End Try
 
         Next
 
         ' Clean up the list
-        If works.Count > 0 Then
-            For Each stillWorks In works
+        If staleClients.Count > 0 Then
+            For Each staleClient In staleClients
                 Try
                     ' Matched by reference: Equals on a callback channel would be sent to the client as a call.
-                    Dim isPresent As Boolean = CType(m_CallbackClients, List(Of ICabineTRACKCoreServiceCallback)).RemoveAll(Function(c) c Is stillWorks) > 0
+                    m_CallbackClients.RemoveAll(Function(c) c Is staleClient)
                 Catch exc As Exception
                 End Try
             Next
 
-            works.Clear()
+            staleClients.Clear()
         End If
 
     End Sub
