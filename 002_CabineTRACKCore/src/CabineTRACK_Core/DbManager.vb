@@ -44,8 +44,8 @@ Public Class DBManager
                 Dim s As SqlCommand = New SqlCommand("select * from StationConfig", cn)
                 Using r As SqlDataReader = s.ExecuteReader()
                     While r.Read()
-                        Dim _StationInfo As New CabineTRACKCoreLibrary.StationMaster
-                        With _StationInfo
+                        Dim _StationMaster As New CabineTRACKCoreLibrary.StationMaster
+                        With _StationMaster
                             .Name = r.GetString(r.GetOrdinal("Name"))
                             .SerialNumber = r.GetString(r.GetOrdinal("SerialNumber"))
                             .IPAddress = r.GetString(r.GetOrdinal("IPAddress"))
@@ -56,7 +56,7 @@ Public Class DBManager
                             .LicenseKey = r.GetString(r.GetOrdinal("LicenseKey"))
                             .CreationDate = r.GetDateTime(r.GetOrdinal("CreationDate"))
                         End With
-                        StationList.Add(_StationInfo)
+                        StationList.Add(_StationMaster)
                     End While
                 End Using
             End Using
@@ -148,7 +148,7 @@ Public Class DBManager
         Try
             Using cn As SqlConnection = OpenConnection()
                 Dim t As SqlCommand = CreateCommand(cn, "dbo.DeleteStation")
-                Dim s As SqlParameter = AddInputParameter(t, "@ActivationKey", ActivationKey, False)
+                AddInputParameter(t, "@ActivationKey", ActivationKey, False)
                 ' False when no station has this activation key, as well as on error.
                 ReturnValue = t.ExecuteNonQuery() = 1
             End Using
@@ -200,7 +200,7 @@ Public Class DBManager
         Try
             ' Created on first write, so logging works without a prepared folder.
             If Not Directory.Exists(LogDirectory) Then
-                Dim DirectoryInfo As DirectoryInfo = Directory.CreateDirectory(LogDirectory)
+                Directory.CreateDirectory(LogDirectory)
             End If
 
             ' Hour uses "HH", a 24-hour clock, so entries at 02:25 and 14:25 on the same day land in
