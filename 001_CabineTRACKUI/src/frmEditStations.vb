@@ -50,7 +50,7 @@ Public Class frmEditStations
     ''' </summary>
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         MyBase.OnLoad(e)
-        Me.mDBManager = modGlobal.CareTRACKDbConnection
+        Me.mDBManager = DBManager.GetInstance()
         Me.mStnConfigChanged = False
         Me.mStnViewOrderChanged = False
         Me.PopulateStations()

@@ -296,7 +296,7 @@ Public Class frmMain
         Me.ToolTip.ToolTipIcon = ToolTipIcon.Warning
         Me.ToolTip.ToolTipTitle = ""
 
-        m_DBManager = modGlobal.CareTRACKDbConnection
+        m_DBManager = DBManager.GetInstance()
 
         StatusBarTextSetOpenClosed(Me.SqlDatabaseStatus, COMMON_TEXT.SQL, False)
         StatusBarTextSetOpenClosed(Me.OdbcDatabaseStatus, COMMON_TEXT.ODBC, False)

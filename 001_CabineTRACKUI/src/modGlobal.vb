@@ -1,16 +1,9 @@
 ''' <summary>
-''' What the forms share: the logger, the database manager and the saved station view order.
+''' What the forms share: the logger and the saved station view order.
 ''' </summary>
 Public Module modGlobal
 
     Public m_Logger As New NorthernApex.Logger()
-
-    ''' <summary>The shared DBManager; ConnectToDatabase re-reads its settings after Options.</summary>
-    Public ReadOnly Property CareTRACKDbConnection() As DBManager
-        Get
-            Return DBManager.GetInstance()
-        End Get
-    End Property
 
     Public Class ApplicationValues
 

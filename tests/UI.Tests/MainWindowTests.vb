@@ -177,11 +177,11 @@ Public Class MainWindowTests
             Report(frm, ServiceControllerStatus.Running)
             ' The failed connection loads the service monitor again, which reports the Core running.
             SaveOptions(frm, "wrong")
-            Assert.That(CareTRACKDbConnection.ConnectToDatabase(), [Is].False)
+            Assert.That(DBManager.GetInstance().ConnectToDatabase(), [Is].False)
             Assert.That(CoreConnections(), [Is].EqualTo(0))
             Report(frm, ServiceControllerStatus.Running)
             SaveOptions(frm, "cabinetrack")
-            Assert.That(CareTRACKDbConnection.ConnectToDatabase())
+            Assert.That(DBManager.GetInstance().ConnectToDatabase())
 
             For Each callback In service.Callbacks
                 Try

@@ -71,7 +71,7 @@ Public Class StationEditorTests
 
     <Test>
     Public Sub TheStationDialogShowsTheStationAndTheLicenceCheckKeepsOkDisabled()
-        Dim stations = modStation.GetStations(CareTRACKDbConnection)
+        Dim stations = modStation.GetStations(DBManager.GetInstance())
         Using dlg As New frmEditStation(stations(1), stations)
             dlg.Show()
             Application.DoEvents()
@@ -105,7 +105,7 @@ Public Class StationEditorTests
         SqlStandIn.Exec("UPDATE StationConfig SET AuthToken = 'token-2' WHERE Name = 'Beta'")
         SqlStandIn.Exec("INSERT INTO StationConfig (Name, SerialNumber, ActivationKey, LicenseKey, CreationDate) VALUES ('New', '', 'AK0', 'LK0', @p0)", Date.Today)
         Dim stn = FromTheDialog("Beta", "SN2", "edited")
-        Assert.That(modStation.UpdateStation(CareTRACKDbConnection, stn))
+        Assert.That(modStation.UpdateStation(DBManager.GetInstance(), stn))
         ' The editor's list shows what the object now holds.
         Assert.That({stn.SerialNumber, stn.IPAddress, CStr(stn.StationNumber)}, [Is].EqualTo({"SN2", "10.0.0.2", "2"}))
         Assert.That(SqlStandIn.Scalar("SELECT COUNT(*) FROM StationConfig WHERE Name = 'Beta' AND StationNumber = 2 AND AuthToken = 'token-2' AND LicenseKey = 'LK-edited'"), [Is].EqualTo(1))
@@ -114,10 +114,10 @@ Public Class StationEditorTests
 
     <Test>
     Public Sub AStationAddedThroughModStationHasACreationDateAndIsListedByTheEditorAndTheCore()
-        Assert.That(modStation.AddStation(CareTRACKDbConnection, FromTheDialog("Delta", "", "new")))
+        Assert.That(modStation.AddStation(DBManager.GetInstance(), FromTheDialog("Delta", "", "new")))
         Assert.That(CDate(SqlStandIn.Scalar("SELECT CreationDate FROM StationConfig WHERE Name = 'Delta'")), [Is].EqualTo(Date.Now).Within(TimeSpan.FromMinutes(1)))
         Assert.That(SqlStandIn.Scalar("SELECT AuthTimestamp FROM StationConfig WHERE Name = 'Delta'"), [Is].EqualTo(DBNull.Value))
-        Assert.That(modStation.GetStations(CareTRACKDbConnection).Select(Function(s) s.Name), Has.Member("Delta"))
+        Assert.That(modStation.GetStations(DBManager.GetInstance()).Select(Function(s) s.Name), Has.Member("Delta"))
         SqlStandIn.PointTheCoreAtIt(GetType(CabineTRACK_Core.DBManager).Assembly)
         ' On a new thread: the Core's connections enlist in an ambient transaction that Mono's WCF may leave on this
         ' one, or on a pool thread that opened a test Core.
