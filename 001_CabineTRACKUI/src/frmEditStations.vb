@@ -197,7 +197,7 @@ Public Class frmEditStations
 
     Private Sub PopulateStations()
 
-        Dim Stations As List(Of StationMaster) = modStation.GetStations(mDBManager)
+        Dim Stations As List(Of StationMaster) = mDBManager.GetStationList()
 
         Dim stnViewOrder As String = modGlobal.ApplicationValues.CommonVal_StationViewOrder()
         Dim stnViewOrderLst As List(Of String)
@@ -218,7 +218,7 @@ Public Class frmEditStations
         Next
 
         ' Stations that are not in the saved order go after the ordered ones, in the order
-        ' GetStations returns them.
+        ' GetStationList returns them.
         For Each station As StationMaster In Stations
             Dim stnItem As ListViewItem = Me.StationsListView.Items.Add(CreateStationItem(station))
         Next
@@ -279,7 +279,7 @@ Public Class frmEditStations
         Success = False
 
         ' The dialog gets the current list of all stations along with the station being edited.
-        Using dialog As New frmEditStation(stn, modStation.GetStations(Me.mDBManager))
+        Using dialog As New frmEditStation(stn, Me.mDBManager.GetStationList())
             If dialog.ShowDialog = Windows.Forms.DialogResult.OK Then
                 stn = dialog.StnMaster
                 If modStation.UpdateStation(Me.mDBManager, stn) Then
@@ -307,7 +307,7 @@ Public Class frmEditStations
 
         Dim Success As Boolean = False
 
-        Using dialog As New frmEditStation(Nothing, modStation.GetStations(Me.mDBManager))
+        Using dialog As New frmEditStation(Nothing, Me.mDBManager.GetStationList())
 
             dialog.ShowDialog()
 
@@ -499,7 +499,7 @@ Public Class frmEditStations
 
     Private Function GetStationByName(ByVal StationName As String) As StationMaster
 
-        Dim Stations As List(Of StationMaster) = modStation.GetStations(Me.mDBManager)
+        Dim Stations As List(Of StationMaster) = Me.mDBManager.GetStationList()
 
         For Each station As StationMaster In Stations
             If station.Name = StationName Then

@@ -1,14 +1,9 @@
 Imports CabineTRACKCoreLibrary
 
 ''' <summary>
-''' Station table access for the editor, through the UI's DBManager. Each call reads the table
-''' again, so callers get a fresh list they may change.
+''' The editor's station saves, through the UI's DBManager.
 ''' </summary>
 Public Module modStation
-
-    Public Function GetStations(ByVal db As DBManager) As List(Of StationMaster)
-        Return db.GetStationList()
-    End Function
 
     ''' <summary>
     ''' The editor's station carries its name, serial and keys only: the rest is taken from the stored

@@ -71,7 +71,7 @@ Public Class StationEditorTests
 
     <Test>
     Public Sub TheStationDialogShowsTheStationAndTheLicenceCheckKeepsOkDisabled()
-        Dim stations = modStation.GetStations(DBManager.GetInstance())
+        Dim stations = DBManager.GetInstance().GetStationList()
         Using dlg As New frmEditStation(stations(1), stations)
             dlg.Show()
             Application.DoEvents()
@@ -117,7 +117,7 @@ Public Class StationEditorTests
         Assert.That(modStation.AddStation(DBManager.GetInstance(), FromTheDialog("Delta", "", "new")))
         Assert.That(CDate(SqlStandIn.Scalar("SELECT CreationDate FROM StationConfig WHERE Name = 'Delta'")), [Is].EqualTo(Date.Now).Within(TimeSpan.FromMinutes(1)))
         Assert.That(SqlStandIn.Scalar("SELECT AuthTimestamp FROM StationConfig WHERE Name = 'Delta'"), [Is].EqualTo(DBNull.Value))
-        Assert.That(modStation.GetStations(DBManager.GetInstance()).Select(Function(s) s.Name), Has.Member("Delta"))
+        Assert.That(DBManager.GetInstance().GetStationList().Select(Function(s) s.Name), Has.Member("Delta"))
         SqlStandIn.PointTheCoreAtIt(GetType(CabineTRACK_Core.DBManager).Assembly)
         ' On a new thread: the Core's connections enlist in an ambient transaction that Mono's WCF may leave on this
         ' one, or on a pool thread that opened a test Core.
