@@ -199,7 +199,7 @@ Public Class frmEditStations
 
         Dim Stations As List(Of StationMaster) = mDBManager.GetStationList()
 
-        Dim stnViewOrder As String = modGlobal.ApplicationValues.CommonVal_StationViewOrder()
+        Dim stnViewOrder As String = My.Settings.StationOrder
         Dim stnViewOrderLst As List(Of String)
         ' The saved order is a comma-separated list of station names. Names that match no station
         ' are skipped.
@@ -489,8 +489,9 @@ Public Class frmEditStations
 
         ' The setting is written, and the flag is set, only when the joined names differ from the
         ' stored value.
-        If StnViewOrderList <> modGlobal.ApplicationValues.CommonVal_StationViewOrder Then
-            modGlobal.ApplicationValues.CommonVal_StationViewOrder = StnViewOrderList
+        If StnViewOrderList <> My.Settings.StationOrder Then
+            My.Settings.StationOrder = StnViewOrderList
+            My.Settings.Save()
             Me.mStnViewOrderChanged = True
         End If
 

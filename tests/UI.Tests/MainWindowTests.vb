@@ -106,7 +106,7 @@ Public Class MainWindowTests
         Dim service As New TestCoreService
         service.Stations.AddRange({Station("A", "10.0.0.1", False), Station("B", "10.0.0.2", False), Station("C", "10.0.0.3", False)})
         Dim host = OpenCore(service)
-        ApplicationValues.CommonVal_StationViewOrder = "C,A"
+        CabineTRACK_UI.My.Settings.StationOrder = "C,A"
         Dim frm = ShowMain()
         Try
             Report(frm, ServiceControllerStatus.Running)

@@ -36,7 +36,7 @@ Public Class StationEditorTests
 
     <Test>
     Public Sub TheListFollowsTheSavedOrderAndAMoveIsSavedForTheGrid()
-        ApplicationValues.CommonVal_StationViewOrder = "Gamma,Alpha"
+        CabineTRACK_UI.My.Settings.StationOrder = "Gamma,Alpha"
         Dim frm = ShowEditor()
         Assert.That(Names(frm), [Is].EqualTo("Gamma,Alpha,Beta"))
         SelectRow(frm, 0)
@@ -48,7 +48,7 @@ Public Class StationEditorTests
         Assert.That(Names(frm), [Is].EqualTo("Gamma,Beta,Alpha"))
         frm.Close()
         Assert.That(frm.IsDirty)
-        Assert.That(ApplicationValues.CommonVal_StationViewOrder, [Is].EqualTo("Gamma,Beta,Alpha"))
+        Assert.That(CabineTRACK_UI.My.Settings.StationOrder, [Is].EqualTo("Gamma,Beta,Alpha"))
     End Sub
 
     <Test>
