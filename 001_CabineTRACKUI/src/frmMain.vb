@@ -51,8 +51,6 @@ Public Class frmMain
 
         MyBase.OnFormClosing(e)
 
-        Dim bClose As Boolean = (1 = 1)
-
     End Sub
 
     Protected Overrides Sub OnFormClosed(ByVal e As System.Windows.Forms.FormClosedEventArgs)
