@@ -390,7 +390,7 @@ Public Class DBManager
         Return StnList
     End Function
 
-#Region "IMplemEnt"
+#Region "Implement"
 
     ''' <summary>
     ''' Synchronized on an instance method locks the instance itself, so calls on the shared
