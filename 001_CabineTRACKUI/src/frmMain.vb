@@ -443,11 +443,11 @@ Public Class frmMain
     ''' Exact string compare on column 2; the first match wins, and Nothing is returned when no row
     ''' matches.
     ''' </summary>
-    Private Function GetStationRowByIPAddress(ByVal strData As String) As DataGridViewRow
+    Private Function GetStationRowByIPAddress(ByVal strIPAddress As String) As DataGridViewRow
 
         ' Iterate through all rows
         For Each row As DataGridViewRow In StationStatusGrid.Rows
-            If CStr(row.Cells(2).Value) = strData Then
+            If CStr(row.Cells(2).Value) = strIPAddress Then
                 Return row
             End If
         Next
@@ -459,11 +459,11 @@ Public Class frmMain
     ''' Exact compare on column 0. Station names need to be unique, or later rows with the same name
     ''' are never found.
     ''' </summary>
-    Private Function GetStationRow(ByVal strData As String) As DataGridViewRow
+    Private Function GetStationRow(ByVal strStationName As String) As DataGridViewRow
 
         ' Iterate through all rows
         For Each row As DataGridViewRow In StationStatusGrid.Rows
-            If CStr(row.Cells(0).Value) = strData Then
+            If CStr(row.Cells(0).Value) = strStationName Then
                 Return row
             End If
         Next
@@ -544,11 +544,11 @@ Public Class frmMain
     ''' <summary>
     ''' Both sides are trimmed before comparing. Returns NOT_SET_CONST when no row matches.
     ''' </summary>
-    Private Function DetermineDataGridViewRowIndex(ByVal strData As String) As Integer
+    Private Function DetermineDataGridViewRowIndex(ByVal strIPAddress As String) As Integer
 
         For nCtr As Integer = 0 To StationStatusGrid.Rows.Count - 1
 
-            If Trim(CStr(StationStatusGrid.Rows(nCtr).Cells(2).Value)) = Trim(strData) Then
+            If Trim(CStr(StationStatusGrid.Rows(nCtr).Cells(2).Value)) = Trim(strIPAddress) Then
 
                 Return nCtr
 
