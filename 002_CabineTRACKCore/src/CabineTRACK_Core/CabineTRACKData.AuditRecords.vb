@@ -2,6 +2,7 @@ Imports System.Data.Odbc
 Imports System.Data.SqlClient
 
 Imports Holders
+Imports RenleTro
 
 Imports RenleTro.CabineTRACK.Omega
 
@@ -43,14 +44,14 @@ Partial Public Class CabineTRACKData
                         pageRecord = New PageRecord()
 
                         With pageRecord
-                            ._stationId = Holder145.Invoke(sqlReader(StringTable.DecodeString(10362)), "", ResourceReader.ReadInt(4004) <> 0)
-                            ._transactionTime = InstanceHolder078.Invoke(sqlReader(StringTable.DecodeString(10862)), DateTime.MinValue)
-                            ._cardNumber = Holder145.Invoke(sqlReader(StringTable.DecodeString(10881)), "", ResourceReader.ReadInt(4008) <> 0)
-                            ._tagCode = Holder145.Invoke(sqlReader(StringTable.DecodeString(30119)), "", ResourceReader.ReadInt(4012) <> 0)
-                            ._amountCents = Holder103.Invoke(sqlReader(StringTable.DecodeString(30134)), ResourceReader.ReadInt(4016))
-                            ._quantity = Holder103.Invoke(sqlReader(StringTable.DecodeString(21548)), ResourceReader.ReadInt(4020))
-                            ._operatorName = Holder145.Invoke(sqlReader(StringTable.DecodeString(10944)), "", ResourceReader.ReadInt(4024) <> 0)
-                            ._remarks = Holder145.Invoke(sqlReader(StringTable.DecodeString(11007)), "", ResourceReader.ReadInt(4028) <> 0)
+                            ._stationId = NTypeManipulation.ToStringOrEmpty(sqlReader(StringTable.DecodeString(10362)), "", ResourceReader.ReadInt(4004) <> 0)
+                            ._transactionTime = BaseUtil.DateOf(sqlReader(StringTable.DecodeString(10862)), DateTime.MinValue)
+                            ._cardNumber = NTypeManipulation.ToStringOrEmpty(sqlReader(StringTable.DecodeString(10881)), "", ResourceReader.ReadInt(4008) <> 0)
+                            ._tagCode = NTypeManipulation.ToStringOrEmpty(sqlReader(StringTable.DecodeString(30119)), "", ResourceReader.ReadInt(4012) <> 0)
+                            ._amountCents = DBUtil.AsInt32(sqlReader(StringTable.DecodeString(30134)), ResourceReader.ReadInt(4016))
+                            ._quantity = DBUtil.AsInt32(sqlReader(StringTable.DecodeString(21548)), ResourceReader.ReadInt(4020))
+                            ._operatorName = NTypeManipulation.ToStringOrEmpty(sqlReader(StringTable.DecodeString(10944)), "", ResourceReader.ReadInt(4024) <> 0)
+                            ._remarks = NTypeManipulation.ToStringOrEmpty(sqlReader(StringTable.DecodeString(11007)), "", ResourceReader.ReadInt(4028) <> 0)
                         End With
 
                         result = ResourceReader.ReadInt(4032) <> 0
@@ -89,14 +90,14 @@ Partial Public Class CabineTRACKData
                         odbcCommand.CommandText = StringTable.DecodeString(17365)
                         ' OdbcCommand binds parameters by position, not by name, so the order of
                         ' these Add calls must match the placeholders in the command text.
-                        Dim eventCodeParameter As OdbcParameter = odbcCommand.Parameters.Add(InstanceHolder001.Invoke(StringTable.DecodeString(13135), auditRecord._eventCode))
+                        Dim eventCodeParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13135), OdbcType.Int) With {.Value = auditRecord._eventCode})
                         ' The logged time is bound twice from the same _loggedAt, once as a date
                         ' value and once as formatted text.
-                        Dim loggedAtParameter As OdbcParameter = odbcCommand.Parameters.Add(InstanceHolder070.Invoke(StringTable.DecodeString(13158), InstanceHolder025.Invoke(auditRecord._loggedAt), ResourceReader.ReadInt(4044) <> 0))
-                        Dim loggedAtTextParameter As OdbcParameter = odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(13177), auditRecord._loggedAt.ToString(StringTable.DecodeString(12486)), ResourceReader.ReadInt(4048), ResourceReader.ReadInt(4052) <> 0))
-                        Dim messageParameter As OdbcParameter = odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(13196), auditRecord._message, ResourceReader.ReadInt(4056), ResourceReader.ReadInt(4060) <> 0))
-                        odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(13217), auditRecord._details, ResourceReader.ReadInt(4064), ResourceReader.ReadInt(4068) <> 0))
-                        odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(12195), auditRecord._stationId, ResourceReader.ReadInt(4072), ResourceReader.ReadInt(4076) <> 0))
+                        Dim loggedAtParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13158), auditRecord._loggedAt) With {.IsNullable = ResourceReader.ReadInt(4044) <> 0})
+                        Dim loggedAtTextParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13177), OdbcType.NVarChar, ResourceReader.ReadInt(4048)) With {.Value = auditRecord._loggedAt.ToString(StringTable.DecodeString(12486)), .IsNullable = ResourceReader.ReadInt(4052) <> 0})
+                        Dim messageParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13196), OdbcType.NVarChar, ResourceReader.ReadInt(4056)) With {.Value = auditRecord._message, .IsNullable = ResourceReader.ReadInt(4060) <> 0})
+                        odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13217), OdbcType.NVarChar, ResourceReader.ReadInt(4064)) With {.Value = auditRecord._details, .IsNullable = ResourceReader.ReadInt(4068) <> 0})
+                        odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(12195), OdbcType.NVarChar, ResourceReader.ReadInt(4072)) With {.Value = auditRecord._stationId, .IsNullable = ResourceReader.ReadInt(4076) <> 0})
 
                         ' Any other row count, including zero, gives False.
                         result = (odbcCommand.ExecuteNonQuery() = ResourceReader.ReadInt(4080))
@@ -112,14 +113,14 @@ Partial Public Class CabineTRACKData
                     ' The index read here must be below the array length read above, or this line
                     ' throws inside the handler.
                     args(ResourceReader.ReadInt(4092)) = ex.Message
-                    BasilHolder.Invoke(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
+                    Logger.Log(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
                 Catch ex As Exception
                     message = ex.Message
                     Dim levelValue As Integer = ResourceReader.ReadInt(4096)
                     Dim logFormat As String = StringTable.DecodeString(17734)
                     args = New Object(ResourceReader.ReadInt(4100) - 1) {}
                     args(ResourceReader.ReadInt(4104)) = ex
-                    BasilHolder.Invoke(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
+                    Logger.Log(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
                 End Try
             Else
                 ' Reached only when the connection test fails, so this flag separates an
@@ -154,14 +155,14 @@ Partial Public Class CabineTRACKData
                         odbcCommand.CommandText = StringTable.DecodeString(17845)
                         ' Binding is positional here too: this order belongs to this command's
                         ' placeholders and differs from the insert's.
-                        Dim stationParameter As OdbcParameter = odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(12195), auditRecord._stationId, ResourceReader.ReadInt(4120), ResourceReader.ReadInt(4124) <> 0))
-                        Dim eventCodeParameter As OdbcParameter = odbcCommand.Parameters.Add(InstanceHolder001.Invoke(StringTable.DecodeString(13135), auditRecord._eventCode))
-                        Dim operatorParameter As OdbcParameter = odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(15724), auditRecord._operatorName, ResourceReader.ReadInt(4128), ResourceReader.ReadInt(4132) <> 0))
-                        Dim messageParameter As OdbcParameter = odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(15743), auditRecord._message, ResourceReader.ReadInt(4136), ResourceReader.ReadInt(4140) <> 0))
-                        Dim loggedAtParameter As OdbcParameter = odbcCommand.Parameters.Add(InstanceHolder070.Invoke(StringTable.DecodeString(16399), InstanceHolder025.Invoke(auditRecord._loggedAt), ResourceReader.ReadInt(4144) <> 0))
-                        Dim severityParameter As OdbcParameter = odbcCommand.Parameters.Add(InstanceHolder001.Invoke(StringTable.DecodeString(16422), auditRecord._severity))
-                        odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(16445), auditRecord._source, ResourceReader.ReadInt(4148), ResourceReader.ReadInt(4152) <> 0))
-                        Dim detailsParameter As OdbcParameter = odbcCommand.Parameters.Add(DefaultInstanceHolder109.Invoke(StringTable.DecodeString(13217), auditRecord._details, ResourceReader.ReadInt(4156), ResourceReader.ReadInt(4160) <> 0))
+                        Dim stationParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(12195), OdbcType.NVarChar, ResourceReader.ReadInt(4120)) With {.Value = auditRecord._stationId, .IsNullable = ResourceReader.ReadInt(4124) <> 0})
+                        Dim eventCodeParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13135), OdbcType.Int) With {.Value = auditRecord._eventCode})
+                        Dim operatorParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(15724), OdbcType.NVarChar, ResourceReader.ReadInt(4128)) With {.Value = auditRecord._operatorName, .IsNullable = ResourceReader.ReadInt(4132) <> 0})
+                        Dim messageParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(15743), OdbcType.NVarChar, ResourceReader.ReadInt(4136)) With {.Value = auditRecord._message, .IsNullable = ResourceReader.ReadInt(4140) <> 0})
+                        Dim loggedAtParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(16399), auditRecord._loggedAt) With {.IsNullable = ResourceReader.ReadInt(4144) <> 0})
+                        Dim severityParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(16422), OdbcType.Int) With {.Value = auditRecord._severity})
+                        odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(16445), OdbcType.NVarChar, ResourceReader.ReadInt(4148)) With {.Value = auditRecord._source, .IsNullable = ResourceReader.ReadInt(4152) <> 0})
+                        Dim detailsParameter As OdbcParameter = odbcCommand.Parameters.Add(New OdbcParameter(StringTable.DecodeString(13217), OdbcType.NVarChar, ResourceReader.ReadInt(4156)) With {.Value = auditRecord._details, .IsNullable = ResourceReader.ReadInt(4160) <> 0})
 
                         ' Any row count other than the expected one gives False.
                         result = (odbcCommand.ExecuteNonQuery() = ResourceReader.ReadInt(4164))
@@ -172,14 +173,14 @@ Partial Public Class CabineTRACKData
                     Dim logFormat As String = StringTable.DecodeString(30270)
                     args = New Object(ResourceReader.ReadInt(4172) - 1) {}
                     args(ResourceReader.ReadInt(4176)) = ex
-                    BasilHolder.Invoke(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
+                    Logger.Log(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
                 Catch ex As Exception
                     message = ex.Message
                     Dim levelValue As Integer = ResourceReader.ReadInt(4180)
                     Dim logFormat As String = StringTable.DecodeString(30400)
                     args = New Object(ResourceReader.ReadInt(4184) - 1) {}
                     args(ResourceReader.ReadInt(4188)) = ex
-                    BasilHolder.Invoke(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
+                    Logger.Log(CType(levelValue, RenleTro.Logger.LogLevel), logFormat, args)
                 End Try
             Else
                 isConnectionProblem = ResourceReader.ReadInt(4192) <> 0

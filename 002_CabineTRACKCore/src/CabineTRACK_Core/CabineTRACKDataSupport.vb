@@ -96,7 +96,7 @@ Namespace CabineTRACK_Core
         End Function
 
         Friend Shared Function NumberOf(value As Object) As Integer
-            Return Holders.Holder103.Apply(value, 0)
+            Return DBUtil.AsInt32(value, 0)
         End Function
 
         Friend Shared Function DoubleOf(value As Object) As Double
@@ -164,6 +164,10 @@ Namespace CabineTRACK_Core
 
         Friend Shared Function AsString(value As Object, Optional fallback As String = Nothing) As String
             Return BaseUtil.StrOf(value, fallback)
+        End Function
+
+        Friend Shared Function AsInt32(value As Object, fallback As Integer) As Integer
+            Return If(value Is Nothing OrElse IsDBNull(value), fallback, Convert.ToInt32(value))
         End Function
 
         Friend Shared Function AsInt64(value As Object, fallback As Long) As Long
