@@ -86,32 +86,8 @@ Namespace CabineTRACK_Core
             Return cmd
         End Function
 
-        Private Shared Sub SetCommand(cmd As IDbCommand, commandText As String)
-            cmd.CommandText = commandText
-        End Sub
-
-        Private Shared Function GetParameter(cmd As SqlCommand) As SqlParameterCollection
-            Return cmd.Parameters
-        End Function
-
         Private Shared Function AddParameter(parameters As SqlParameterCollection, name As String, value As Object) As SqlParameter
             Return parameters.AddWithValue(name, If(value, DBNull.Value))
-        End Function
-
-        Private Shared Function GetReader(cmd As IDbCommand) As IDataReader
-            Return cmd.ExecuteReader()
-        End Function
-
-        Private Shared Function RecordRead(reader As IDataReader) As Boolean
-            Return reader.Read()
-        End Function
-
-        Private Shared Function ReadOk(reader As IDataReader) As Boolean
-            Return RecordRead(reader)
-        End Function
-
-        Private Shared Function IsDataReaderHasRows(reader As IDataReader) As Boolean
-            Return reader.Read()
         End Function
 
         Private Shared Function GetDataReaderValue(reader As IDataReader, column As String) As Object

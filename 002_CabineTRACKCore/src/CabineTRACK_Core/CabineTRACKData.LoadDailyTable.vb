@@ -15,7 +15,7 @@ Partial Public Class CabineTRACKData
             LogCTEvent("Entered Loading Daily Rec Params", EventLogEntryType.Information)
         End If
         Try
-            Using C As IDbCommand = DBUtil.NewCommand(AConn)
+            Using C As IDbCommand = AConn.CreateCommand()
                 DBUtil.SetSPName(C, SPName)
                 ' Only SqlClient and ODBC connections get the PIKID parameter. Any other
                 ' IDbConnection runs the procedure with no parameter. The SqlClient name has no
@@ -28,11 +28,11 @@ Partial Public Class CabineTRACKData
                 End If
                 ' Both Using blocks dispose the reader and command on every path, including the
                 ' error handler return.
-                Using DR As IDataReader = DBUtil.NewDataReader(C)
+                Using DR As IDataReader = C.ExecuteReader()
                     If LoggingVerbose Then
                         LogCTEvent("DailyRecParams Select completed", EventLogEntryType.Information)
                     End If
-                    If IsDataReaderHasRows(DR) Then
+                    If DR.Read() Then
                         ' DTable is handed out through ByRef from this point on. If an exception
                         ' is thrown while the fields are filled, the caller is left holding a
                         ' partly filled table.

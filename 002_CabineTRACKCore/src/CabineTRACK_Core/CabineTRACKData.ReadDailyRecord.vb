@@ -21,7 +21,7 @@ Partial Public Class CabineTRACKData
         Dim ok As Boolean = False
         Try
 
-            Using cmd As IDbCommand = DBCommon.CreateCommand(con)
+            Using cmd As IDbCommand = con.CreateCommand()
                 cmd.CommandText = sqlText
 
                 ' Only these two connection types get the order-number parameter. sqlText must

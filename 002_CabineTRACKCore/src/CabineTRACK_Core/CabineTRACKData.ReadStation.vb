@@ -27,7 +27,7 @@ Partial Public Class CabineTRACKData
             Using cm As IDbCommand = cn.CreateCommand()
                 ' Every path below assigns s, so a caller never keeps a Station from an earlier
                 ' call; s is cleared first in case a step before the mapping throws.
-                SetCommand(cm, wherestring)
+                cm.CommandText = wherestring
                 ' The parameter is only added for SQL Server and ODBC connections; any other
                 ' connection type runs the command without it.
                 If TypeOf cn Is SqlConnection Then
@@ -38,11 +38,11 @@ Partial Public Class CabineTRACKData
 
                 End If
 
-                Using r As IDataReader = GetReader(cm)
+                Using r As IDataReader = cm.ExecuteReader()
                     ' Once the reader opens, the status is Processing and stays that way whether
                     ' or not a row is read. Only an exception changes it again.
                     ok = CabineTRACK_Host.Processing
-                    If (ReadOk(r)) Then
+                    If (r.Read()) Then
                         ' Only a single row is mapped into s.
                         s = New Station
 

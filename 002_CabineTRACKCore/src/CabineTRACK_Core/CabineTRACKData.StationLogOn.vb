@@ -18,7 +18,7 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
                 If (TypeOf Connection Is SqlConnection) Then
                     command.Parameters.Add(DataHandle.CreateSqlParameter(s_ShopUserSQLParameterA, StationSQL, 255, True))
                 ElseIf (TypeOf Connection Is OdbcConnection) Then
-                    command.Parameters.Add(DataHandle.CreateOdbcParameter(s_ShopUserSQLParameterA, StationSQL, 255, True))
+                    command.Parameters.Add(CreateParameter(s_ShopUserSQLParameterA, StationSQL, 255, True))
                 End If
                 Using datareader As IDataReader = command.ExecuteReader()
                     ' True means the query ran, not that a row was found. With no matching row

@@ -43,15 +43,15 @@ Namespace CabineTRACK_Core
 
                 Using Sqlcmd As SqlCommand = GetSprocCommand(conn)
 
-                    SetCommand(Sqlcmd, "CabineTRACK_GetSetting")
+                    Sqlcmd.CommandText = "CabineTRACK_GetSetting"
 
-                    Dim ReturnParemeter01 = AddParameter(GetParameter(Sqlcmd), "AuthToken", AuthToken)
+                    AddParameter(Sqlcmd.Parameters, "AuthToken", AuthToken)
 
-                    Using rdr As SqlDataReader = GetReader(Sqlcmd)
+                    Using rdr As SqlDataReader = Sqlcmd.ExecuteReader()
 
                         ' Only the first row is read. If several stations share a token, the first
                         ' row returned by the procedure wins.
-                        If RecordRead(rdr) Then
+                        If rdr.Read() Then
 
                             returnValue = New StationMaster
                             returnValue.Name = FormatStringOutput(GetStringFromReader(rdr, "Name"), , True)

@@ -1,6 +1,5 @@
 Imports System.Data.Odbc
 Imports System.Data.SqlClient
-Imports System.Runtime.CompilerServices
 Imports RenleTro
 
 Namespace CabineTRACK_Core
@@ -113,10 +112,6 @@ Namespace CabineTRACK_Core
     End Class
 
     Friend NotInheritable Class DBCommon
-        Friend Shared Function CreateCommand(conn As IDbConnection) As IDbCommand
-            Return conn.CreateCommand()
-        End Function
-
         Friend Shared Function CreateSqlParameter(name As String, value As Object, type As SqlDbType, nullable As Boolean) As SqlParameter
             Return New SqlParameter(name, type) With {.Value = If(value, DBNull.Value), .IsNullable = nullable}
         End Function
@@ -130,17 +125,9 @@ Namespace CabineTRACK_Core
         Friend Shared Function CreateSqlParameter(name As String, value As String, size As Integer, nullable As Boolean) As SqlParameter
             Return New SqlParameter(name, SqlDbType.NVarChar, size) With {.Value = If(value, CObj(DBNull.Value)), .IsNullable = nullable}
         End Function
-
-        Friend Shared Function CreateOdbcParameter(name As String, value As String, size As Integer, nullable As Boolean) As OdbcParameter
-            Return CabineTRACKData.CreateParameter(name, value, size, nullable)
-        End Function
     End Class
 
     Friend NotInheritable Class DBUtil
-        Friend Shared Function NewCommand(conn As IDbConnection) As IDbCommand
-            Return conn.CreateCommand()
-        End Function
-
         Friend Shared Sub SetSPName(cmd As IDbCommand, name As String)
             cmd.CommandType = CommandType.StoredProcedure
             cmd.CommandText = name
@@ -153,10 +140,6 @@ Namespace CabineTRACK_Core
                 DirectCast(parameters, OdbcParameterCollection).AddWithValue(name, value)
             End If
         End Sub
-
-        Friend Shared Function NewDataReader(cmd As IDbCommand) As IDataReader
-            Return cmd.ExecuteReader()
-        End Function
 
         Friend Shared Sub SetDataRowValueIfColumnExists(ByRef target As Object, value As Object)
             target = value
@@ -264,17 +247,4 @@ Namespace CabineTRACK_Core
             Logger.Log(level, format, args)
         End Sub
     End Class
-
-    Friend Module OdbcConnectionExtensions
-        ' Another name of CabineTRACKData.CreateParameter, called on the connection.
-        <Extension()>
-        Friend Function BugFix(connection As OdbcConnection, name As String, value As Object, size As Integer, nullable As Boolean) As OdbcParameter
-            Return CabineTRACKData.CreateParameter(name, value, size, nullable)
-        End Function
-
-        <Extension()>
-        Friend Function BugFix(connection As OdbcConnection, name As String, value As Object, Optional nullable As Boolean = True) As OdbcParameter
-            Return CabineTRACKData.CreateParameter(name, value, nullable)
-        End Function
-    End Module
 End Namespace
