@@ -12,12 +12,7 @@ Imports <xmlns:ns="CabineTRACKCoreConfig.xsd">
 
 Imports System.Data.SqlClient
 
-Imports RenleTro.CabineTRACK.Omega.Core
 Imports RenleTro.Logger
-Imports CabineTRACKCoreLibrary.v10a.Servers
-Imports CabineTRACKCoreLibrary.v10a
-
-Imports xmlls = An.v10a.Core.XMLLoadSave
 
 #End Region
 
