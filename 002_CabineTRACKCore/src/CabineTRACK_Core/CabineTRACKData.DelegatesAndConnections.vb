@@ -1,8 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports RenleTro.CabineTRACK.Omega
-Imports RenleTro.CabineTRACKServices
-Imports RenleTro.CabineTRACK.Omega.ServiceExtensions
 Imports RenleTro
 Imports System.Data.Odbc
 Imports System.ServiceModel
@@ -182,18 +180,18 @@ Partial Public Class CabineTRACKData
     Private Shared Sub RaiseSqlConnectionStateChanged(ByVal IsOpen As Boolean, ByVal ErrMsg As String)
         ' Fires only when the state flips. The flag starts False, so a first failure raises
         ' nothing and the first success raises an open event.
-        If _isFirstFeatureEnabled <> IsOpen Then
+        If _isSqlConnected <> IsOpen Then
             RaiseEvent SqlConnectionStateChange(IsOpen, ErrMsg)
             ' The flag is stored after the event, so if a handler throws, the flag keeps its old
             ' value and the same change is raised again on the next test.
-            _isFirstFeatureEnabled = IsOpen
+            _isSqlConnected = IsOpen
         End If
     End Sub
 
     Private Shared Sub RaiseOdbcConnectionStateChanged(ByVal IsOpen As Boolean, ByVal ErrMsg As String)
-        If _isSecondFeatureEnabled <> IsOpen Then
+        If _isOdbcConnected <> IsOpen Then
             RaiseEvent OdbcConnectionStateChange(IsOpen, ErrMsg)
-            _isSecondFeatureEnabled = IsOpen
+            _isOdbcConnected = IsOpen
         End If
     End Sub
 

@@ -6,10 +6,9 @@ Partial Public Class CabineTRACKData
     Implements RenleTro.CabineTRACK.Omega.ICabineTRACKData
 
     Friend Function TryGetRecord(ByVal aCriteria As LookupCriteria, ByRef aRecord As AuditRecord) As Boolean
-        Const kDebugNum As Integer = 3796
         ' Returned unchanged when the connection test fails or no row is read, so callers must not
         ' rely on aRecord unless this comes back set.
-        Dim mResult As Boolean = Holders.ResourceReader.ReadInt(kDebugNum) <> 0
+        Dim mResult As Boolean = Holders.ResourceReader.ReadInt(3796) <> 0
 
         Dim mConn As New SqlConnection(Holders.ConnectionStrings.BuildSqlConnectionString())
 

@@ -14,7 +14,7 @@ Namespace CabineTRACK_Core
         Friend Const queryStringDailyRecordOdbc As String = "SELECT * FROM tDailyRecord WHERE bar_code = ?"
         Friend Const queryStringDailyTable As String = "GetDailyTable"
         Friend Const DBQUERY_READ_STATION_TEXT As String = "SELECT * FROM tStation WHERE Num = @StationNumber"
-        Friend Const sCnt As String = "@StationNumber"
+        Friend Const DBQUERY_READ_STATION_PARAMETER As String = "@StationNumber"
         Friend Const S_READ_WHY_LIST As String = "SELECT Why, Description FROM tWhyReason ORDER BY Why"
         Friend Const S_READ_WHY_LIST_WHY As String = "Why"
         Friend Const S_READ_WHY_LIST_DESCRIPTION As String = "Description"
@@ -131,8 +131,8 @@ Namespace CabineTRACK_Core
 #End Region
 
 #Region " Parameters "
-        Private Shared Function cGetParameter(name As String, type As SqlDbType, Optional iIna As Integer = 0) As SqlParameter
-            Return New SqlParameter(name, type) With {.Value = iIna}
+        Private Shared Function cGetParameter(name As String, type As SqlDbType, Optional value As Integer = 0) As SqlParameter
+            Return New SqlParameter(name, type) With {.Value = value}
         End Function
 
         ' The flag tells whether the parameter may carry NULL; Nothing is sent as NULL.

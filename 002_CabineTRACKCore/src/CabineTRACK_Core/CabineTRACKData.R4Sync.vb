@@ -16,13 +16,13 @@ Partial Public Class CabineTRACKData
 
     Public Shared ReadOnly Property SqlConnected As Boolean
         Get
-            Return _isFirstFeatureEnabled
+            Return _isSqlConnected
         End Get
     End Property
 
     Public Shared ReadOnly Property OdbcConnected As Boolean
         Get
-            Return _isSecondFeatureEnabled
+            Return _isOdbcConnected
         End Get
     End Property
 

@@ -31,10 +31,10 @@ Partial Public Class CabineTRACKData
                 ' The parameter is only added for SQL Server and ODBC connections; any other
                 ' connection type runs the command without it.
                 If TypeOf cn Is SqlConnection Then
-                    cm.Parameters.Add(New SqlParameter(sCnt, eq))
+                    cm.Parameters.Add(New SqlParameter(DBQUERY_READ_STATION_PARAMETER, eq))
 
                 ElseIf TypeOf cn Is OdbcConnection Then
-                    cm.Parameters.Add(New OdbcParameter(sCnt, eq))
+                    cm.Parameters.Add(New OdbcParameter(DBQUERY_READ_STATION_PARAMETER, eq))
 
                 End If
 

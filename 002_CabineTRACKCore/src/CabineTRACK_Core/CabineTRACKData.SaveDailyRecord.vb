@@ -38,15 +38,15 @@ Partial Public Class CabineTRACKData
                 '*******************************
                 With .Parameters
                     ' * Input param for record area
-                    .Add(cGetParameter("@StationRef", SqlDbType.BigInt, iIna:=dr.StationNum))
+                    .Add(cGetParameter("@StationRef", SqlDbType.BigInt, value:=dr.StationNum))
                     ' CInt of True is -1 in VB, so a true test passes -1 rather than 1. With
                     ' Scan_Date at zero, this and the next three flags are all False.
-                    .Add(cGetParameter("@ConsolidateByBIN", SqlDbType.Bit, iIna:=CInt(dr.Scan_Date <> Nothing)))
-                    .Add(cGetParameter("@ConsolidateBinSequence", SqlDbType.Bit, iIna:=CInt(dr.Scan_Time <> Nothing AndAlso dr.Scan_Date <> Nothing)))
-                    .Add(cGetParameter("@ConsolidateBySku", SqlDbType.Bit, iIna:=CInt(dr.visualind <> Nothing AndAlso dr.Scan_Date <> Nothing)))
-                    .Add(cGetParameter("@ConsolidateByLot", SqlDbType.Bit, iIna:=CInt(dr.Bar_Code <> Nothing AndAlso dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateByBIN", SqlDbType.Bit, value:=CInt(dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateBinSequence", SqlDbType.Bit, value:=CInt(dr.Scan_Time <> Nothing AndAlso dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateBySku", SqlDbType.Bit, value:=CInt(dr.visualind <> Nothing AndAlso dr.Scan_Date <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateByLot", SqlDbType.Bit, value:=CInt(dr.Bar_Code <> Nothing AndAlso dr.Scan_Date <> Nothing)))
                     ' The tag flag is the only one that does not depend on Scan_Date.
-                    .Add(cGetParameter("@ConsolidateByTagFlag", SqlDbType.Bit, iIna:=CInt(dr.tag_id <> Nothing)))
+                    .Add(cGetParameter("@ConsolidateByTagFlag", SqlDbType.Bit, value:=CInt(dr.tag_id <> Nothing)))
                 End With ' * Parameters
             End With ' * Command
 

@@ -7,8 +7,8 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
 
     Public Shared Event ClientConnectionChange As ClientConnectionChangeDelegate
 
-    Private Function ReadInspection(ByVal Connection As IDbConnection, ByVal ShopUserSQL As String, ByVal StationSQL As String, ByRef Recordy As RenleTro.CabineTRACK.Omega.InspectdrRecord) As Boolean
-        Recordy = Nothing
+    Private Function ReadInspection(ByVal Connection As IDbConnection, ByVal ShopUserSQL As String, ByVal InspectorCode As String, ByRef Record As RenleTro.CabineTRACK.Omega.InspectdrRecord) As Boolean
+        Record = Nothing
         Dim result As Boolean = False
         Try
             Using command As IDbCommand = Connection.CreateCommand()
@@ -16,17 +16,17 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
                 ' Only SqlConnection and OdbcConnection get the parameter bound. Any other
                 ' IDbConnection runs the text with no parameter at all.
                 If (TypeOf Connection Is SqlConnection) Then
-                    command.Parameters.Add(DataHandle.CreateSqlParameter(s_ShopUserSQLParameterA, StationSQL, 255, True))
+                    command.Parameters.Add(DataHandle.CreateSqlParameter(s_ShopUserSQLParameterA, InspectorCode, 255, True))
                 ElseIf (TypeOf Connection Is OdbcConnection) Then
-                    command.Parameters.Add(CreateParameter(s_ShopUserSQLParameterA, StationSQL, 255, True))
+                    command.Parameters.Add(CreateParameter(s_ShopUserSQLParameterA, InspectorCode, 255, True))
                 End If
                 Using datareader As IDataReader = command.ExecuteReader()
                     ' True means the query ran, not that a row was found. With no matching row
-                    ' this returns True and Recordy stays Nothing, so callers must check both.
+                    ' this returns True and Record stays Nothing, so callers must check both.
                     result = True
                     If (datareader.Read()) Then
-                        Recordy = New RenleTro.CabineTRACK.Omega.InspectdrRecord
-                        With Recordy
+                        Record = New RenleTro.CabineTRACK.Omega.InspectdrRecord
+                        With Record
                             .insp_code = RenleTro.NTypeManipulation.ToStringOrEmpty(datareader("valid_insp_code"), "", False)
                             .shop_user = RenleTro.NTypeManipulation.ToStringOrEmpty(datareader("valid_shop_user"), "", False)
                             .valid_stn = RenleTro.NTypeManipulation.ToStringOrEmpty(datareader("valid_stn"), "", False)
@@ -37,7 +37,7 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
         Catch Error_ As Exception
             ' On any exception the caller gets an error record rather than Nothing, together with
             ' False, so a failed read and an empty result can be told apart.
-            Recordy = RenleTro.CabineTRACK.Omega.InspectdrRecord.Create(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.ex_DatabaseData, RenleTro.NError.UNABLE_TO_PERFORM_TRANSACTION)
+            Record = RenleTro.CabineTRACK.Omega.InspectdrRecord.Create(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.ex_DatabaseData, RenleTro.NError.UNABLE_TO_PERFORM_TRANSACTION)
             result = False
         End Try
         Return result

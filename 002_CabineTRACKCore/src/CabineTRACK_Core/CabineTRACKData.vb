@@ -18,8 +18,8 @@ Namespace CabineTRACK_Core
         Public Shared Event OdbcConnectionStateChange As OdbcConnectionStateChangeDelegate
         Public Shared Event R4SyncTransactionLogged As R4SyncTransactionLoggedDelegate
 
-        Private Shared _isFirstFeatureEnabled As Boolean = (Holders.ResourceReader.ReadInt(4528) <> 0)
-        Private Shared _isSecondFeatureEnabled As Boolean = (Holders.ResourceReader.ReadInt(4532) <> 0)
+        Private Shared _isSqlConnected As Boolean = (Holders.ResourceReader.ReadInt(4528) <> 0)
+        Private Shared _isOdbcConnected As Boolean = (Holders.ResourceReader.ReadInt(4532) <> 0)
 
         Public Function GetVersion() As String Implements ICabineTRACKData.GetVersion
             Return Reflection.Assembly.GetAssembly(MyClass.GetType()).GetName().Version.ToString()
