@@ -132,14 +132,14 @@ Partial Public Class CabineTRACKData
                         cmd.CommandText = ""
                         ' ODBC binds parameters by position, not by name, so the order of these
                         ' Add calls must match the order of the markers in the command text.
-                        Dim stationIdParam As OdbcParameter = cmd.Parameters.Add(CreateStringParameter("", record._stationId, 50, False))
-                        Dim transactionTimeParam As OdbcParameter = cmd.Parameters.Add(CreateDateParameter("", record._transactionTime.ToString(), False))
-                        Dim cardNumberParam As OdbcParameter = cmd.Parameters.Add(CreateStringParameter("", record._cardNumber, 50, False))
-                        Dim tagCodeParam As OdbcParameter = cmd.Parameters.Add(CreateStringParameter("", record._tagCode, 50, False))
-                        Dim amountParam As OdbcParameter = cmd.Parameters.Add(CreateIntegerParameter("", record._amountCents))
-                        cmd.Parameters.Add(CreateIntegerParameter("", record._quantity))
-                        Dim operatorParam As OdbcParameter = cmd.Parameters.Add(CreateStringParameter("", record._operatorName, 50, False))
-                        Dim remarksParam As OdbcParameter = cmd.Parameters.Add(CreateStringParameter("", record._remarks, 50, False))
+                        Dim stationIdParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._stationId, 50, False))
+                        Dim transactionTimeParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._transactionTime.ToString(), False))
+                        Dim cardNumberParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._cardNumber, 50, False))
+                        Dim tagCodeParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._tagCode, 50, False))
+                        Dim amountParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._amountCents))
+                        cmd.Parameters.Add(CreateParameter("", record._quantity))
+                        Dim operatorParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._operatorName, 50, False))
+                        Dim remarksParam As OdbcParameter = cmd.Parameters.Add(CreateParameter("", record._remarks, 50, False))
                         ret = cmd.ExecuteNonQuery() = 1
                     End Using
                 Catch odbcEx As OdbcException

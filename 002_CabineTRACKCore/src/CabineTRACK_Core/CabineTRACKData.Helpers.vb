@@ -151,18 +151,6 @@ Namespace CabineTRACK_Core
             parameter.Size = size
             Return parameter
         End Function
-
-        Private Shared Function CreateStringParameter(name As String, value As String, size As Integer, nullable As Boolean) As OdbcParameter
-            Return CreateParameter(name, value, size, nullable)
-        End Function
-
-        Private Shared Function CreateDateParameter(name As String, value As Object, nullable As Boolean) As OdbcParameter
-            Return CreateParameter(name, value, nullable)
-        End Function
-
-        Private Shared Function CreateIntegerParameter(name As String, value As Integer) As OdbcParameter
-            Return CreateParameter(name, value)
-        End Function
 #End Region
 
 #Region " Daily records "
@@ -205,18 +193,10 @@ Namespace CabineTRACK_Core
         Private Shared Function ConvertDateYYYYDDMM(value As Date) As String
             Return value.ToString("yyyyddMM")
         End Function
-
-        Private Shared Function BooleanToText(value As Boolean) As String
-            Return value.ToString()
-        End Function
 #End Region
 
 #Region " Logging "
         Private Shared Sub Log(level As Logger.LogLevel, format As String, ParamArray args() As Object)
-            Logger.Log(level, format, args)
-        End Sub
-
-        Private Shared Sub GlobalLogEvent(level As Logger.LogLevel, format As String, ParamArray args() As Object)
             Logger.Log(level, format, args)
         End Sub
 

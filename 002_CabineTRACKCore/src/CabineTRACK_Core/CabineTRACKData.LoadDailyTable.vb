@@ -47,8 +47,8 @@ Partial Public Class CabineTRACKData
                             DBUtil.SetDataRowValueIfColumnExists(.App, DBUtil.AsString(GetDataReaderValue(DR, "APP"), ""))
                             DBUtil.SetDataRowValueIfColumnExists(.Action, DBUtil.AsString(GetDataReaderValue(DR, "ACTION"), ""))
                             DBUtil.SetDataRowValueIfColumnExists(.TotalLines, DBUtil.AsInt64(GetDataReaderValue(DR, "TOTALLINES"), 0))
-                            DBUtil.SetDataRowValueIfColumnExists(.StartTime, DBUtil.AsDateTime(GetDataReaderValue(DR, "STARTTIME"), DateTime.MinValue))
-                            DBUtil.SetDataRowValueIfColumnExists(.EndTime, DBUtil.AsDateTime(GetDataReaderValue(DR, "ENDTIME"), DateTime.MinValue))
+                            DBUtil.SetDataRowValueIfColumnExists(.StartTime, BaseUtil.DateOf(GetDataReaderValue(DR, "STARTTIME"), DateTime.MinValue))
+                            DBUtil.SetDataRowValueIfColumnExists(.EndTime, BaseUtil.DateOf(GetDataReaderValue(DR, "ENDTIME"), DateTime.MinValue))
                             ' Each HRnn_HOURS column goes to the Hours field with the same number.
                             ' The calls set separate fields, so their order has no effect.
                             DBUtil.SetDataRowValueIfColumnExists(.Hours04, DBUtil.AsDouble(GetDataReaderValue(DR, "HR04_HOURS"), 0))

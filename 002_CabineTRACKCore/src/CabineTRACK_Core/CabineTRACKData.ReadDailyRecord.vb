@@ -159,7 +159,7 @@ Partial Public Class CabineTRACKData
             End Using
         Catch ex As Exception
             ' The order number is logged with the exception so the failing lookup can be traced.
-            OmegaErrorLogger.ErrorFormat(RenleTro.Logger.LogLevel.ERR, "{0}: ex={1}", ordnumber, ex)
+            Logger.Log(RenleTro.Logger.LogLevel.ERR, "{0}: ex={1}", ordnumber, ex)
             _dailyrec = New DailyRecord(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.GDO_ORDER_EXCEPTION, RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorDescription(RenleTro.CabineTRACK.Omega.CabineTRACKData.ErrorCode.GDO_ORDER_EXCEPTION))
 
             ok = False

@@ -102,7 +102,7 @@ Partial Public Class CabineTRACKData
                     record.Length,
                     record.Sort_Code,
                     record.Cab_Nmbr,
-                    BooleanToText(record.Raised_Panel_Drawers),
+                    record.Raised_Panel_Drawers.ToString(),
                     record.Overlay,
                     record.Laminate_Color,
                     record.PanelWidth,

@@ -48,10 +48,10 @@ Partial Public Class CabineTRACKData
 				End Using
 			Catch ex As OdbcException
 				' ODBC errors log only the message; other exceptions log the whole exception.
-				GlobalLogEvent(Logger.LogLevel.Error,
+				Logger.Log(Logger.LogLevel.Error,
 							My.Resources.L_InsertReading_SQLERROR, ex.Message)
 			Catch ex As Exception
-				GlobalLogEvent(Logger.LogLevel.Error,
+				Logger.Log(Logger.LogLevel.Error,
 							My.Resources.L_InsertReading_GeneralERROR, ex)
 			End Try
 		End If
@@ -62,7 +62,7 @@ Partial Public Class CabineTRACKData
 						_DailyRecord.Scan_Date.ToString(),
 						_DailyRecord.Scan_Time,
 						_DailyRecord.visualind)
-			GlobalLogEvent(Logger.LogLevel.Warning, _SQL)
+			Logger.Log(Logger.LogLevel.Warning, _SQL)
 			' The reading is kept, not dropped, so a failed insert loses no scan.
 			SaveDailyRecord(_DailyRecord, ScanStatus.Pending)
 		End If
@@ -111,7 +111,7 @@ Partial Public Class CabineTRACKData
 					b = _Command.ExecuteNonQuery() = 1
 				End Using
 			Catch ex As Exception
-				GlobalLogEvent(Logger.LogLevel.Error,
+				Logger.Log(Logger.LogLevel.Error,
 							My.Resources.L_InsertOpenReading_GeneralERROR, ex)
 			End Try
 		End If
@@ -122,7 +122,7 @@ Partial Public Class CabineTRACKData
 						_DailyRecord.Scan_Date.ToString(),
 						_DailyRecord.Scan_Time,
 						_DailyRecord.visualind)
-			GlobalLogEvent(Logger.LogLevel.Warning, _SQL)
+			Logger.Log(Logger.LogLevel.Warning, _SQL)
 			SaveDailyRecord(_DailyRecord, ScanStatus.Pending)
 		End If
 		Return b

@@ -157,10 +157,6 @@ Namespace CabineTRACK_Core
             Return If(value Is Nothing OrElse IsDBNull(value), fallback, CLng(value))
         End Function
 
-        Friend Shared Function AsDateTime(value As Object, fallback As Date) As Date
-            Return BaseUtil.DateOf(value, fallback)
-        End Function
-
         Friend Shared Function AsDouble(value As Object, fallback As Double) As Double
             Return If(value Is Nothing OrElse IsDBNull(value), fallback, CDbl(value))
         End Function
@@ -239,12 +235,6 @@ Namespace CabineTRACK_Core
         ' Writes where the last logged error was caught.
         Friend Shared Sub ErrorDump()
             Logger.Log(Logger.LogLevel.Debug, "{0}", Environment.StackTrace)
-        End Sub
-    End Class
-
-    Friend NotInheritable Class OmegaErrorLogger
-        Friend Shared Sub ErrorFormat(level As Logger.LogLevel, format As String, ParamArray args() As Object)
-            Logger.Log(level, format, args)
         End Sub
     End Class
 End Namespace
