@@ -2,7 +2,7 @@ Namespace Holders
     ''' <summary>
     ''' Values ascend from 0 to 3, so numeric comparison follows level order.
     ''' </summary>
-    Friend Enum Level2 As Integer
+    Friend Enum Level As Integer
         Zero = 0
         Low = 1
         Medium = 2
