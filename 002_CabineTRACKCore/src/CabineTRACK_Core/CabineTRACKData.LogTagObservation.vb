@@ -177,10 +177,10 @@ Partial Public Class CabineTRACKData
                             ' A scan record is added to the legacy database only when the record
                             ' was flipped.
                             If bFlipped = True Then
-                                Dim bGetWaitListNumber As Boolean = InsertScanRecord(tConnectionOdbc, tDailyRecord)
+                                InsertScanRecord(tConnectionOdbc, tDailyRecord)
                             End If
-                            Dim bGetLastDailyRecord2 As Boolean = InsertTaggedScanRecord(tConnectionOdbc, tDailyRecord)
-                            Dim bGetLastDailyRecord3 As Boolean = SaveDailyRecord(tConnectionOdbc, tDailyRecord)
+                            InsertTaggedScanRecord(tConnectionOdbc, tDailyRecord)
+                            SaveDailyRecord(tConnectionOdbc, tDailyRecord)
                         Finally
                             If Not tConnectionOdbc Is Nothing Then
                                 tConnectionOdbc.Close()
@@ -247,11 +247,11 @@ Partial Public Class CabineTRACKData
                         Try
                             Dim bOdbcConnected As Boolean = TestConnection(tConnectionOdbc, "")
                             If bFlipped = True Then
-                                Dim bGetWaitListNumber As Boolean = InsertScanRecord(tConnectionOdbc, tDailyRecord)
+                                InsertScanRecord(tConnectionOdbc, tDailyRecord)
                             End If
-                            Dim bGetLastDailyRecord2 As Boolean = InsertTaggedScanRecord(tConnectionOdbc, tDailyRecord)
+                            InsertTaggedScanRecord(tConnectionOdbc, tDailyRecord)
                             SaveDailyRecord(tConnectionOdbc, tDailyRecord)
-                            Dim bGetLastDailyRecord3 As Boolean = InsertTagObservationOdbc(tConnectionOdbc, tDailyRecord, TagObs)
+                            InsertTagObservationOdbc(tConnectionOdbc, tDailyRecord, TagObs)
                         Finally
                             If Not tConnectionOdbc Is Nothing Then
                                 tConnectionOdbc.Close()

@@ -12,7 +12,7 @@ Partial Public Class CabineTRACKData
 	''' </summary>
 	Private Function InsertScanRecord(ByVal _MSAccessConn As OdbcConnection, ByVal _DailyRecord As DailyRecord) As Boolean
 		Dim b As Boolean = False
-		Dim _SQL As String = String.Empty
+		Dim _LogText As String = String.Empty
 		' On a closed connection no insert is tried, so the reading still goes to the Pending path
 		' below.
 		If _MSAccessConn.State = ConnectionState.Open Then
@@ -56,13 +56,13 @@ Partial Public Class CabineTRACKData
 			End Try
 		End If
 		If Not b Then
-			If String.IsNullOrEmpty(_SQL) Then _SQL = String.Format("-Dec5BarCode: {0} -StationNum: {1}  -Scan_Date: {2} -Scan_Time: {3} -visualind: {4}",
+			If String.IsNullOrEmpty(_LogText) Then _LogText = String.Format("-Dec5BarCode: {0} -StationNum: {1}  -Scan_Date: {2} -Scan_Time: {3} -visualind: {4}",
 						_DailyRecord.Bar_Code,
 						_DailyRecord.StationNum.ToString(),
 						_DailyRecord.Scan_Date.ToString(),
 						_DailyRecord.Scan_Time,
 						_DailyRecord.visualind)
-			Logger.Log(Logger.LogLevel.Warning, _SQL)
+			Logger.Log(Logger.LogLevel.Warning, _LogText)
 			' The reading is kept, not dropped, so a failed insert loses no scan.
 			SaveDailyRecord(_DailyRecord, ScanStatus.Pending)
 		End If
@@ -75,7 +75,7 @@ Partial Public Class CabineTRACKData
 	''' </summary>
 	Private Function InsertTaggedScanRecord(ByVal _MSAccessConn As OdbcConnection, ByVal _DailyRecord As DailyRecord) As Boolean
 		Dim b As Boolean = False
-		Dim _SQL As String = String.Empty
+		Dim _LogText As String = String.Empty
 		If _MSAccessConn.State = ConnectionState.Open Then
 			Try
 				Using _Command As OdbcCommand = _MSAccessConn.CreateCommand()
@@ -116,13 +116,13 @@ Partial Public Class CabineTRACKData
 			End Try
 		End If
 		If Not b Then
-			If String.IsNullOrEmpty(_SQL) Then _SQL = String.Format("-Dec5BarCode: {0} -StationNum: {1}  -Scan_Date: {2} -Scan_Time: {3} -visualind: {4}",
+			If String.IsNullOrEmpty(_LogText) Then _LogText = String.Format("-Dec5BarCode: {0} -StationNum: {1}  -Scan_Date: {2} -Scan_Time: {3} -visualind: {4}",
 						_DailyRecord.Bar_Code,
 						_DailyRecord.StationNum.ToString(),
 						_DailyRecord.Scan_Date.ToString(),
 						_DailyRecord.Scan_Time,
 						_DailyRecord.visualind)
-			Logger.Log(Logger.LogLevel.Warning, _SQL)
+			Logger.Log(Logger.LogLevel.Warning, _LogText)
 			SaveDailyRecord(_DailyRecord, ScanStatus.Pending)
 		End If
 		Return b

@@ -104,11 +104,11 @@ Namespace CabineTRACK_Core
             returnValue = New RenleTro.CabineTRACK.Omega.AuthenticationReply(ErrorCode.GetStationStatus, "Get Station Status had unknown result.")
             Using conn As SqlConnection = New SqlConnection(ConnectionStrings.BuildSqlConnectionString())
 
-                Dim ConnectionString As String = ""
+                Dim ConnectionError As String = ""
 
                 ' A failed connection test is reported as HomeAuthentication, before any token
                 ' check takes place.
-                If TestConnection(conn, ConnectionString) Then
+                If TestConnection(conn, ConnectionError) Then
 
                     Station = FindStationMaster(conn, AuthToken)
 
@@ -152,9 +152,9 @@ Namespace CabineTRACK_Core
             returnValue = New DailyTable
             Using conn As SqlConnection = New SqlConnection(ConnectionStrings.BuildSqlConnectionString())
 
-                Dim ConnectionString As String = ""
+                Dim ConnectionError As String = ""
 
-                If TestConnection(conn, ConnectionString) Then
+                If TestConnection(conn, ConnectionError) Then
 
                     Station = FindStationMaster(conn, AuthToken)
                     If Station Is Nothing Then
@@ -206,9 +206,9 @@ Namespace CabineTRACK_Core
             returnValue = New RenleTro.CabineTRACK.Omega.DailyRecord
             Using conn As SqlConnection = New SqlConnection(ConnectionStrings.BuildSqlConnectionString())
 
-                Dim ConnectionString As String = ""
+                Dim ConnectionError As String = ""
 
-                If TestConnection(conn, ConnectionString) Then
+                If TestConnection(conn, ConnectionError) Then
 
                     Station = FindStationMaster(conn, AuthToken)
                     If Station Is Nothing Then
@@ -247,20 +247,20 @@ Namespace CabineTRACK_Core
         End Function
 
         ''' <summary>
-        ''' The SqlConnection is cast to IDbConnection so the shared reader overload serves both SQL
-        ''' Server and ODBC.
+        ''' Hands the connection to the shared IDbConnection reader, which serves both SQL Server
+        ''' and ODBC.
         ''' </summary>
         Private Function ReadDailyRecord(ByVal ConnParam As SqlConnection, barcodeparam As String, ByRef returnValue As RenleTro.CabineTRACK.Omega.DailyRecord) As Boolean
             Dim success As Boolean = True
             returnValue = Nothing
-            success = ReadDailyRecord(CType(ConnParam, IDbConnection), queryStringDailyRecord, barcodeparam, returnValue)
+            success = ReadDailyRecord(ConnParam, queryStringDailyRecord, barcodeparam, returnValue)
             Return success
         End Function
 
         Private Function ReadDailyTable(ByVal ConnParam As SqlConnection, barcodeparam As String, ByRef returnValue As RenleTro.CabineTRACK.Omega.DailyTable) As Boolean
             Dim success As Boolean = True
             returnValue = Nothing
-            success = TryLoadDailyTable(CType(ConnParam, IDbConnection), queryStringDailyTable, barcodeparam, returnValue)
+            success = TryLoadDailyTable(ConnParam, queryStringDailyTable, barcodeparam, returnValue)
 
             Return success
         End Function
@@ -277,7 +277,7 @@ Namespace CabineTRACK_Core
             Using Connection As OdbcConnection = New OdbcConnection(ConnectionStrings.BuildOdbcConnectionString())
                 ' The value is in seconds: opening the ODBC connection waits at most 30 seconds.
                 Connection.ConnectionTimeout = 30
-                success = ReadDailyRecord(CType(Connection, IDbConnection), queryStringDailyRecordOdbc, barcodeparam, returnvalue)
+                success = ReadDailyRecord(Connection, queryStringDailyRecordOdbc, barcodeparam, returnvalue)
             End Using
 
             Return success
