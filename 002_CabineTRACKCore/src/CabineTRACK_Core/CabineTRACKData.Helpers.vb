@@ -19,7 +19,7 @@ Namespace CabineTRACK_Core
         Friend Const S_READ_WHY_LIST_WHY As String = "Why"
         Friend Const S_READ_WHY_LIST_DESCRIPTION As String = "Description"
         Friend Const S_UPDATE_SPACE_AVAILABLE As String = "UPDATE tSpaceAvailable SET Bar_Code = @Bar_Code, tag_id = @tag_id WHERE cartno = @cartno AND sectionno = @sectionno AND slotno = @slotno"
-        Friend Const s_ShopUserSQLParameterA As String = "@insp_code"
+        Friend Const s_InspectorCodeParameter As String = "@insp_code"
         Friend Const s_StringEmpty As String = ""
         Friend Const M_CANNOT_LOG_ON_STATION As String = "The station could not be logged on."
         Friend Const M_CANNOT_COMMUNICATE_WITH_STATION As String = "The station record could not be updated."

@@ -16,9 +16,9 @@ Partial Public Class CabineTRACKData : Implements RenleTro.CabineTRACK.Omega.ICa
                 ' Only SqlConnection and OdbcConnection get the parameter bound. Any other
                 ' IDbConnection runs the text with no parameter at all.
                 If (TypeOf Connection Is SqlConnection) Then
-                    command.Parameters.Add(DataHandle.CreateSqlParameter(s_ShopUserSQLParameterA, InspectorCode, 255, True))
+                    command.Parameters.Add(DataHandle.CreateSqlParameter(s_InspectorCodeParameter, InspectorCode, 255, True))
                 ElseIf (TypeOf Connection Is OdbcConnection) Then
-                    command.Parameters.Add(CreateParameter(s_ShopUserSQLParameterA, InspectorCode, 255, True))
+                    command.Parameters.Add(CreateParameter(s_InspectorCodeParameter, InspectorCode, 255, True))
                 End If
                 Using datareader As IDataReader = command.ExecuteReader()
                     ' True means the query ran, not that a row was found. With no matching row
