@@ -1,4 +1,4 @@
-' Hidden strings and values (DESIGN.md): the code reads its own strings and numbers through these members, but this
+' Hidden strings and values: the code reads its own strings and numbers through these members, but this
 ' project holds no table for them. Each member gives the empty value of its type (String.Empty, 0, 0.0) and never
 ' throws; nothing is decoded. My.Resources.strN/numN and GetRes(N) are the same table as StringTable/ResourceReader.
 Imports Holders
