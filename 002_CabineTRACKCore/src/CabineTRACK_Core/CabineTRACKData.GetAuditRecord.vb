@@ -13,8 +13,8 @@ Partial Public Class CabineTRACKData
         Dim mConn As New SqlConnection(Holders.ConnectionStrings.BuildSqlConnectionString())
 
         Try
-            Dim mSPName As String = ""
-            If Me.TestConnection(mConn, mSPName) Then
+            Dim mConnectionError As String = ""
+            If Me.TestConnection(mConn, mConnectionError) Then
                 Dim mCmd As SqlCommand = mConn.CreateCommand()
                 DBUtil.SetSPName(mCmd, Holders.StringTable.DecodeString(28079))
                 mCmd.Parameters.AddWithValue(Holders.StringTable.DecodeString(12195), aCriteria._clientName)
